@@ -412,11 +412,18 @@ Public Class clsFenleTo
                 ' Each APPPREN code is written once, even when several appointments share it.
                 bAnonimDb(H2000DB.TERME, TABLETYPETERME.APPPREN, lstAnonimAppPren)
             End If
+            If bTermeSetting(GDPRANONIMI & ANONIMITERME.ANONIMAPPSTO) Then
+                WriteLog("ANONIMIZZAZIONE STORICO APPUNTAMENTI TERME", False)
+                ShowMessage("Anonimizzazione Storico Appuntamenti", "Stato Anonimizzazione Dati", MessageType.Information, True)
+                ' Each history version is written by its own DATAMOD.
+                AnonimAppSto(dtSignedRulesTerme, dtSignedRulesTmp, TABLETYPETERME.APPANAGSTO, H2000DB.TERME, lstAnonimAppSto, iCodCli, bOblio)
+                bAnonimDb(H2000DB.TERME, TABLETYPETERME.APPANAGSTO, lstAnonimAppSto)
+            End If
             If bTermeSetting(GDPRANONIMI & ANONIMITERME.ANONIMCLI) Then
                 WriteLog("ANONIMIZZAZIONE CLIENTI TERME", False)
                 ShowMessage("Anonimizzazione Clienti", "Stato Anonimizzazione Dati", MessageType.Information, True)
                 AnonimCli(dtSignedRulesTerme, TABLETYPETERME.CLI, H2000DB.TERME, lstAnonimCli, iCodCli, bOblio)
-                bAnonimDb(H2000DB.TERME, TABLETYPEH2000.SCHEDE, lstAnonimCli, bAnonimizzazioneDBStorico)
+                bAnonimDb(H2000DB.TERME, TABLETYPETERME.CLI, lstAnonimCli)
             End If
 
             WriteLog("ANONIMIZZAZIONE TERME TERMINATA", False)

@@ -6,10 +6,7 @@ Imports System.Data.SqlClient
 ''' COM clients bind to this class by these GUIDs. They must equal the constants below, and changing
 ''' any of them breaks clients already registered.
 ''' </summary>
-<System.Runtime.InteropServices.Guid("5dc8d386-24b0-40ad-a52f-00bd8678ada3"), _
-System.Runtime.InteropServices.ClassInterface( _
-System.Runtime.InteropServices.ClassInterfaceType.None), _
-Microsoft.VisualBasic.ComClass("5dc8d386-24b0-40ad-a52f-00bd8678ada3", "86321565-4f28-41e9-a7ad-f34993554f48", "4d1dd3f5-e456-4d4f-85ca-e3c549d2ed0e")> _
+<Microsoft.VisualBasic.ComClass("5dc8d386-24b0-40ad-a52f-00bd8678ada3", "86321565-4f28-41e9-a7ad-f34993554f48", "4d1dd3f5-e456-4d4f-85ca-e3c549d2ed0e")> _
 Public Class clsFreeFolder
 
     Public Const ClassId As String = "5dc8d386-24b0-40ad-a52f-00bd8678ada3"

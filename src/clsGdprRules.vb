@@ -4,10 +4,7 @@ Imports System.Data.SqlClient
 ''' <summary>
 ''' COM clients bind to this class by these GUIDs. They must equal the constants below.
 ''' </summary>
-<System.Runtime.InteropServices.Guid("02e97e97-bc86-4d28-b98d-2681d1fd6607"), _
-System.Runtime.InteropServices.ClassInterface( _
-System.Runtime.InteropServices.ClassInterfaceType.None), _
-Microsoft.VisualBasic.ComClass("02e97e97-bc86-4d28-b98d-2681d1fd6607", "4ac5dcd9-9d77-4a4a-906c-d7bbb32cbaa8", "63d39b3e-6684-42a3-82b1-4ed78ca5e915")> _
+<Microsoft.VisualBasic.ComClass("02e97e97-bc86-4d28-b98d-2681d1fd6607", "4ac5dcd9-9d77-4a4a-906c-d7bbb32cbaa8", "63d39b3e-6684-42a3-82b1-4ed78ca5e915")> _
 Public Class clsGdprRules
 
     Public Const ClassId As String = "02e97e97-bc86-4d28-b98d-2681d1fd6607"

@@ -1,10 +1,7 @@
 ''' <summary>
 ''' COM clients bind to this class by these GUIDs, which must equal the constants below.
 ''' </summary>
-<System.Runtime.InteropServices.Guid("191d35df-80ab-4b9b-8c2f-71323b1472f2"), _
-System.Runtime.InteropServices.ClassInterface( _
-System.Runtime.InteropServices.ClassInterfaceType.None), _
-Microsoft.VisualBasic.ComClass("191d35df-80ab-4b9b-8c2f-71323b1472f2", "fb5c4369-55c7-4ede-89e1-fd53e0eb50a5", "b53e6045-d39a-4e24-a557-35b6cfc22899")>
+<Microsoft.VisualBasic.ComClass("191d35df-80ab-4b9b-8c2f-71323b1472f2", "fb5c4369-55c7-4ede-89e1-fd53e0eb50a5", "b53e6045-d39a-4e24-a557-35b6cfc22899")>
 Public Class clsGen
 
     Public Const ClassId As String = "191d35df-80ab-4b9b-8c2f-71323b1472f2"

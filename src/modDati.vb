@@ -812,9 +812,9 @@ Module modDati
             Case clsFenleTo.TABLETYPEH2000.DELSCHEDE
                 ' Only records dated up to midnight at the start of today are returned. DELSCHEDE
                 ' is dated by DATAMODIF, the other tables by DATA_P_GEN.
-                sSqlQuery &= "AND DATAMODIF <= #" & Format(DateValue(Now), "MM/dd/yyyy") & "#"
+                sSqlQuery &= " AND DATAMODIF <= #" & Format(DateValue(Now), "MM/dd/yyyy") & "#"
             Case Else
-                sSqlQuery &= "AND DATA_P_GEN <= #" & Format(DateValue(Now), "MM/dd/yyyy") & "#"
+                sSqlQuery &= " AND DATA_P_GEN <= #" & Format(DateValue(Now), "MM/dd/yyyy") & "#"
         End Select
 
         dtSchede = GetQueryTable(sSqlQuery, hdb)
@@ -906,7 +906,7 @@ Module modDati
                 sSqlQuery &= "(APPANAG LEFT JOIN APP ON APPANAG.APPID = APP.ID) LEFT JOIN APPPREN ON APPPREN.ID = APP.APPPRENID"
                 sSqlQuery &= " WHERE APPANAG.ANONIM <> -1 "
             Case clsFenleTo.TABLETYPETERME.APPANAGSTO
-                sSqlQuery = "SELECT APPSTO.ID,APPPREN.ID AS APPPRENID,APPSTO.DATAMOD AS DATAMOD,COGNOME,NOME,CODICECLI,INIZIO,FINE,APPANAGSTO.CODICEPSSTO,APPANAGSTO.CODICEPS,APPPRENSTO.CODICEPSSTO AS PRENCODICEPSSTO,APPPRENSTO.PROGEXT AS PRENPROGEXT,APPPRENSTO.CONTOFATTO FROM "
+                sSqlQuery = "SELECT APPSTO.ID,APPPRENSTO.ID AS APPPRENID,APPSTO.DATAMOD AS DATAMOD,COGNOME,NOME,CODICECLI,INIZIO,FINE,APPANAGSTO.CODICEPSSTO,APPANAGSTO.CODICEPS,APPPRENSTO.CODICEPSSTO AS PRENCODICEPSSTO,APPPRENSTO.PROGEXT AS PRENPROGEXT,APPPRENSTO.CONTOFATTO FROM "
                 ' The history tables are joined on both ID and DATAMOD, so each APPANAGSTO version
                 ' meets the APPSTO and APPPRENSTO rows saved with it.
                 sSqlQuery &= "(APPANAGSTO LEFT JOIN APPSTO ON APPANAGSTO.APPID = APPSTO.ID AND APPANAGSTO.DATAMOD = APPSTO.DATAMOD) LEFT JOIN APPPRENSTO ON APPPRENSTO.ID = APPSTO.APPPRENID AND APPPRENSTO.DATAMOD = APPSTO.DATAMOD"
@@ -920,9 +920,9 @@ Module modDati
             Case clsFenleTo.TABLETYPETERME.APPANAGSTO
                 ' The cutoff is the current time to the second: APPSTO.DATAMOD for history rows,
                 ' the appointment end FINE for current ones.
-                sSqlQuery &= "AND APPSTO.DATAMOD <= #" & Format(Now(), "MM/dd/yyyy HH:mm:ss") & "#"
+                sSqlQuery &= " AND APPSTO.DATAMOD <= #" & Format(Now(), "MM/dd/yyyy HH:mm:ss") & "#"
             Case Else
-                sSqlQuery &= "AND FINE <= #" & Format(Now(), "MM/dd/yyyy HH:mm:ss") & "#"
+                sSqlQuery &= " AND FINE <= #" & Format(Now(), "MM/dd/yyyy HH:mm:ss") & "#"
         End Select
         dtSchede = GetQueryTable(sSqlQuery, hdb)
         Return dtSchede

@@ -1,0 +1,168 @@
+Imports Microsoft.Win32
+
+Public Class H2000Tests
+
+    ''' <summary>
+    ''' Makes H2000n32.mdb, Save.mdb and Dettagli.mdb in a new folder, registers them as a host does
+    ''' and returns the folder.
+    ''' </summary>
+    Private Function RegisteredH2000(oFenleTo As clsFenleTo) As String
+        Dim sFolder As String = NewFolder()
+        Assert.True(oFenleTo.AddDbConn(clsFenleTo.H2000DB.GBDB, NewDatabase(sFolder, "H2000n32.mdb", "h2000.sql")))
+        Assert.True(oFenleTo.AddDbConn(clsFenleTo.H2000DB.SAVE, NewDatabase(sFolder, "Save.mdb", "h2000.sql")))
+        Assert.True(oFenleTo.AddDbConn(clsFenleTo.H2000DB.DETTAGLI, NewDatabase(sFolder, "Dettagli.mdb", "h2000.sql")))
+        Return sFolder
+    End Function
+
+    Private Sub AddGuest(sDb As String, iCode As Integer, iProgext As Integer, sDataPGen As String, bContoFatto As Boolean)
+        Execute(sDb, "INSERT INTO PS_STO (CODICE, DATACREA, NOME, COGNOME) VALUES (@p0, @p1, 'Mario', 'Rossi')", iCode, DaysAgo(800))
+        Execute(sDb, "INSERT INTO SCHEDE (PROGEXT, CODICEPSSTO, DATA_P_GEN, CONTO_FATTO, NOME, EMAIL) VALUES (@p0, @p1, @p2, @p3, 'Mario', 'm@r.it')", iProgext, iCode, sDataPGen, If(bContoFatto, -1, 0))
+    End Sub
+
+    Private Function Anonim(sDb As String, sTable As String, sKey As String, iCode As Integer) As Long
+        Return CLng(Execute(sDb, "SELECT ANONIM FROM " & sTable & " WHERE " & sKey & " = @p0", iCode))
+    End Function
+
+    <Fact>
+    Public Sub RegisteringWritesTheTrustedLocationOnce()
+        Dim oFenleTo As New clsFenleTo
+        Dim sFolder As String = RegisteredH2000(oFenleTo)
+
+        Assert.True(oFenleTo.bCheckConndb(clsFenleTo.H2000DB.GBDB))
+        Assert.False(oFenleTo.bCheckConndb(clsFenleTo.H2000DB.PSSTO32))
+        For iVersion As Integer = 14 To 16
+            Dim regLocations As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\" & iVersion & ".0\Access\Security\Trusted Locations")
+            Dim lstMine As List(Of RegistryKey) = regLocations.GetSubKeyNames().Select(Function(s) regLocations.OpenSubKey(s)).Where(Function(k) CStr(k.GetValue("Path")) = sFolder).ToList()
+            Dim regMine As RegistryKey = Assert.Single(lstMine)
+            Assert.Equal(1, regMine.GetValue("AllowSubfolders"))
+            Assert.NotNull(regMine.GetValue("Description"))
+            Assert.NotNull(regMine.GetValue("Date"))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub OblioBlanksOneGuestAndReportsWhatMustStay()
+        Dim oFenleTo As New clsFenleTo With {.PROCESSIDENTIFIER = "OBLIO"}
+        Dim sDb As String = Path.Combine(RegisteredH2000(oFenleTo), "H2000n32.mdb")
+        AddGuest(sDb, 1, 10, DaysAgo(2), True)
+        ' Not billed yet: with GDPRANONIMI8 off it can't go, even for oblio.
+        Execute(sDb, "INSERT INTO SCHEDE (PROGEXT, CODICEPSSTO, DATA_P_GEN, CONTO_FATTO, NOME) VALUES (11, 1, @p0, 0, 'Mario')", DaysAgo(400))
+        AddGuest(sDb, 2, 20, DaysAgo(400), True)
+
+        Dim bResult As Boolean
+        Try
+            bResult = oFenleTo.bGdprAnonimH2000(1, True)
+        Finally
+            CloseMessageWindows()
+        End Try
+
+        Assert.True(bResult)
+        Assert.Equal(-1L, Anonim(sDb, "SCHEDE", "PROGEXT", 10))
+        Assert.IsType(Of DBNull)(Execute(sDb, "SELECT EMAIL FROM SCHEDE WHERE PROGEXT = 10"))
+        Assert.Equal(-1L, Anonim(sDb, "PS_STO", "CODICE", 1))
+        Assert.IsType(Of DBNull)(Execute(sDb, "SELECT COGNOME FROM PS_STO WHERE CODICE = 1"))
+        Assert.Equal(0L, Anonim(sDb, "SCHEDE", "PROGEXT", 11))
+        Assert.Equal(0L, Anonim(sDb, "SCHEDE", "PROGEXT", 20))
+        Assert.Equal("Rossi", Execute(sDb, "SELECT COGNOME FROM PS_STO WHERE CODICE = 2"))
+        Assert.Equal("Non è stato possibile anonimizzare tutte le schede di prenotazione collegate all'anagrafica!", oFenleTo.sMessageNotAnonim())
+        oFenleTo.ClearNotAnonim()
+        Assert.Equal("", oFenleTo.sMessageNotAnonim())
+    End Sub
+
+    Private Sub Setting(sDb As String, sTable As String, sName As String, sValue As String)
+        Execute(sDb, "INSERT INTO " & sTable & " VALUES (@p0, @p1)", sName, sValue)
+    End Sub
+
+    Private Function LogCount(sLog As String, sText As String) As Integer
+        Try
+            Return File.ReadAllLines(sLog).Count(Function(s) s.EndsWith(sText))
+        Catch ex As IOException
+            Return 0
+        End Try
+    End Function
+
+    Private Sub WaitUntil(fnDone As Func(Of Boolean))
+        For i As Integer = 1 To 300
+            If fnDone() Then Return
+            Threading.Thread.Sleep(100)
+        Next
+        Assert.True(fnDone(), "timed out")
+    End Sub
+
+    <Fact>
+    Public Sub WorkerPassAnonymisesOldRecordsOnceADayAndKeepsConsents()
+        Dim oFenleTo As New clsFenleTo With {.PROCESSIDENTIFIER = "WORKER", .ISTERME = False}
+        Dim sFolder As String = RegisteredH2000(oFenleTo)
+        Dim sDb As String = Path.Combine(sFolder, "H2000n32.mdb")
+        For i As Integer = 0 To 12
+            ' Section 8 off: only billed schede go.
+            Setting(sDb, "PERSONALIZZA", "GDPRANONIMI" & i, If(i = 8, "0", "-1"))
+        Next
+        Setting(sDb, "PERSONALIZZA", "GDPRFREEXMLON", "1")
+        Setting(sDb, "DESCRIZIONI", "GDPRGGPERS", "30")
+        Setting(sDb, "DESCRIZIONI", "GDPRGGFREEXML", "0")
+        AddGuest(sDb, 1, 10, DaysAgo(100), True)
+        AddGuest(sDb, 2, 20, DaysAgo(5), True)
+        AddGuest(sDb, 3, 30, DaysAgo(100), True)
+        Execute(sDb, "INSERT INTO PRIVACYSIGN VALUES (1, 3, @p0, 730)", DaysAgo(10))
+        Execute(sDb, "INSERT INTO PRIVACYSIGN_PRIVACYRULES VALUES (1, 1, 1, -1)")
+        Dim sLog As String = Path.Combine(sFolder, "LogGDPR.txt")
+        Dim oSecond As New clsFenleTo With {.ISTERME = False}
+        Try
+            oFenleTo.GdprThreadStartAsync()
+            Assert.True(oFenleTo.bGdprThreadAlive())
+            Dim frmInformation As Windows.Forms.Form = WaitForWindow("Stato Anonimizzazione Dati")
+            Assert.NotNull(frmInformation)
+            WaitUntil(Function() Not Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).Contains(frmInformation))
+            WaitUntil(Function() LogCount(sLog, "CANCELLAZIONE STORICO XML TERMINATA") = 1)
+            oFenleTo.GdprThreadStop()
+            ' Within 24 hours a second worker's pass runs the XML step only.
+            Execute(sDb, "UPDATE SCHEDE SET DATA_P_GEN = @p0 WHERE PROGEXT = 20", DaysAgo(100))
+            oSecond.GdprThreadStartAsync()
+            WaitUntil(Function() LogCount(sLog, "CANCELLAZIONE STORICO XML TERMINATA") = 2)
+            oSecond.GdprThreadStop()
+        Finally
+            CloseMessageWindows()
+        End Try
+
+        Assert.Equal(-1L, Anonim(sDb, "SCHEDE", "PROGEXT", 10))
+        Assert.Equal(-1L, Anonim(sDb, "PS_STO", "CODICE", 1))
+        Assert.Equal(0L, Anonim(sDb, "SCHEDE", "PROGEXT", 20))
+        Assert.Equal(0L, Anonim(sDb, "SCHEDE", "PROGEXT", 30))
+        Assert.Equal(0L, Anonim(sDb, "PS_STO", "CODICE", 3))
+        Assert.StartsWith(Date.Today.ToString("yyyy-MM-dd"), CStr(Execute(sDb, "SELECT VALUE FROM PRIVACYINFO WHERE KEY = 'LASTANONIMDATE'")))
+        Assert.Equal(1, LogCount(sLog, "[WORKER] : ANONIMIZZAZIONE INIZIATA"))
+    End Sub
+
+    <Fact>
+    Public Sub XmlPurgeWaitsItsDaysThenEmptiesTheRegisteredFolder()
+        Dim oFenleTo As New clsFenleTo
+        Dim sFolder As String = RegisteredH2000(oFenleTo)
+        Dim sDb As String = Path.Combine(sFolder, "H2000n32.mdb")
+        Setting(sDb, "PERSONALIZZA", "GDPRFREEXMLON", "-1")
+        Setting(sDb, "DESCRIZIONI", "GDPRGGFREEXML", "7")
+        Setting(sDb, "PRIVACYINFO", "LASTFREEXMLMDATE", DaysAgo(3))
+        Dim sXml As String = Path.Combine(sFolder, "xml")
+        Dim sOld As String = FileWrittenDaysAgo(Path.Combine(sXml, "old.xml"), 2)
+        Dim sOldSub As String = FileWrittenDaysAgo(Path.Combine(sXml, "sub", "old.xml"), 2)
+        Dim sToday As String = FileWrittenDaysAgo(Path.Combine(sXml, "today.xml"), 0)
+        Dim sOldTmp As String = FileWrittenDaysAgo(Path.Combine(sXml, "old.tmp"), 2)
+        oFenleTo.AddFreeFilePathFolder(sXml, ".xml", False)
+        ' Ignored: the folder is registered already.
+        oFenleTo.AddFreeFilePathFolder(sXml, ".tmp", True)
+        Try
+            Assert.True(oFenleTo.bFreeFileXml(clsFenleTo.H2000DB.GBDB))
+            Assert.True(File.Exists(sOld))
+            Execute(sDb, "UPDATE PRIVACYINFO SET VALUE = @p0", DaysAgo(7))
+            Assert.True(oFenleTo.bFreeFileXml(clsFenleTo.H2000DB.GBDB))
+        Finally
+            CloseMessageWindows()
+        End Try
+
+        Assert.False(File.Exists(sOld))
+        Assert.False(File.Exists(sOldSub))
+        Assert.True(File.Exists(sToday))
+        Assert.True(File.Exists(sOldTmp))
+    End Sub
+
+End Class
