@@ -450,7 +450,7 @@ Module modDati
                     sbrSql.Append(Format(dtData, "MM/dd/yyyy HH:mm:ss"))
                     sbrSql.Append("#")
                 End If
-            Case clsFenleTo.TABLETYPETERME.CLI
+            Case clsFenleTo.TABLETYPETERME.CLI, clsFenleTo.TABLETYPETERME.APPPREN
                 sbrSql.Append(" ID = ")
                 sbrSql.Append(iIdentifierValue)
         End Select

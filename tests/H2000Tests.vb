@@ -50,11 +50,13 @@ Public Class H2000Tests
         AddGuest(sDb, 2, 20, DaysAgo(400), True)
 
         Dim bResult As Boolean
+        Dim lstSeen As List(Of SeenWindow)
         Try
             bResult = oFenleTo.bGdprAnonimH2000(1, True)
         Finally
-            CloseMessageWindows()
+            lstSeen = CloseMessageWindows()
         End Try
+        Assert.DoesNotContain(lstSeen, Function(w) w.Title = "ATTENZIONE ERRORE!")
 
         Assert.True(bResult)
         Assert.Equal(-1L, Anonim(sDb, "SCHEDE", "PROGEXT", 10))
@@ -108,6 +110,7 @@ Public Class H2000Tests
         Execute(sDb, "INSERT INTO PRIVACYSIGN_PRIVACYRULES VALUES (1, 1, 1, -1)")
         Dim sLog As String = Path.Combine(sFolder, "LogGDPR.txt")
         Dim oSecond As New clsFenleTo With {.ISTERME = False}
+        Dim lstSeen As List(Of SeenWindow)
         Try
             oFenleTo.GdprThreadStartAsync()
             Assert.True(oFenleTo.bGdprThreadAlive())
@@ -122,8 +125,9 @@ Public Class H2000Tests
             WaitUntil(Function() LogCount(sLog, "CANCELLAZIONE STORICO XML TERMINATA") = 2)
             oSecond.GdprThreadStop()
         Finally
-            CloseMessageWindows()
+            lstSeen = CloseMessageWindows()
         End Try
+        Assert.DoesNotContain(lstSeen, Function(w) w.Title = "ATTENZIONE ERRORE!")
 
         Assert.Equal(-1L, Anonim(sDb, "SCHEDE", "PROGEXT", 10))
         Assert.Equal(-1L, Anonim(sDb, "PS_STO", "CODICE", 1))
@@ -150,14 +154,16 @@ Public Class H2000Tests
         oFenleTo.AddFreeFilePathFolder(sXml, ".xml", False)
         ' Ignored: the folder is registered already.
         oFenleTo.AddFreeFilePathFolder(sXml, ".tmp", True)
+        Dim lstSeen As List(Of SeenWindow)
         Try
             Assert.True(oFenleTo.bFreeFileXml(clsFenleTo.H2000DB.GBDB))
             Assert.True(File.Exists(sOld))
             Execute(sDb, "UPDATE PRIVACYINFO SET VALUE = @p0", DaysAgo(7))
             Assert.True(oFenleTo.bFreeFileXml(clsFenleTo.H2000DB.GBDB))
         Finally
-            CloseMessageWindows()
+            lstSeen = CloseMessageWindows()
         End Try
+        Assert.DoesNotContain(lstSeen, Function(w) w.Title = "ATTENZIONE ERRORE!")
 
         Assert.False(File.Exists(sOld))
         Assert.False(File.Exists(sOldSub))
