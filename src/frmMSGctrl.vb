@@ -22,7 +22,7 @@ Friend Class frmMSGctrl
     Public p_Type As MessageType
     Public p_bAutoClose As Boolean
 
-    Private m_tmrClose As System.Threading.Timer
+    Private WithEvents m_tmrClose As New System.Windows.Forms.Timer With {.Interval = AUTOCLOSEMS}
     Private ReadOnly m_evtClosed As New ManualResetEvent(False)
 
     ''' <summary>
@@ -83,13 +83,15 @@ Friend Class frmMSGctrl
                 BackColor = Color.White
         End Select
         MyBase.OnLoad(e)
-        If p_bAutoClose Then
-            m_tmrClose = New System.Threading.Timer(Sub() BeginInvoke(New MethodInvoker(AddressOf Close)), Nothing, AUTOCLOSEMS, Timeout.Infinite)
-        End If
+        m_tmrClose.Enabled = p_bAutoClose
+    End Sub
+
+    Private Sub m_tmrClose_Tick(sender As Object, e As EventArgs) Handles m_tmrClose.Tick
+        Close()
     End Sub
 
     Protected Overrides Sub OnFormClosed(e As FormClosedEventArgs)
-        If Not IsNothing(m_tmrClose) Then m_tmrClose.Dispose()
+        m_tmrClose.Dispose()
         MyBase.OnFormClosed(e)
         m_evtClosed.Set()
     End Sub

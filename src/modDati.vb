@@ -525,7 +525,7 @@ Module modDati
                 strBuilder.Append(",ANONIM = True")
             Case clsFenleTo.TABLETYPEH2000.MATURATI
                 strBuilder.Append("COGNOME = NULL")
-                strBuilder.Append(",NOME = True")
+                strBuilder.Append(",NOME = NULL")
                 strBuilder.Append(",ANONIM = True")
             Case Else
                 strBuilder.Append("NOME = NULL")

@@ -20,7 +20,7 @@ Public Class H2000Tests
     End Sub
 
     Private Function Anonim(sDb As String, sTable As String, sKey As String, iCode As Integer) As Long
-        Return CLng(Execute(sDb, "SELECT ANONIM FROM " & sTable & " WHERE " & sKey & " = @p0", iCode))
+        Return CLng(Execute(sDb, "SELECT ANONIM + 0 FROM " & sTable & " WHERE " & sKey & " = @p0", iCode))
     End Function
 
     <Fact>
@@ -48,6 +48,10 @@ Public Class H2000Tests
         ' Not billed yet: with GDPRANONIMI8 off it can't go, even for oblio.
         Execute(sDb, "INSERT INTO SCHEDE (PROGEXT, CODICEPSSTO, DATA_P_GEN, CONTO_FATTO, NOME) VALUES (11, 1, @p0, 0, 'Mario')", DaysAgo(400))
         AddGuest(sDb, 2, 20, DaysAgo(400), True)
+        ' A booking of the guest, linked to scheda 10 through its offer.
+        Execute(sDb, "INSERT INTO PREN (ID, PREN_PSSTO_CODICE, PREN_COGNOME) VALUES (100, 1, 'Rossi')")
+        Execute(sDb, "INSERT INTO PRENOFFERTA (ID, PREN_ID) VALUES (1, 100)")
+        Execute(sDb, "INSERT INTO PRENSCHEDE (ID, PRENOFFERTA_ID, PROGEXT) VALUES (1, 1, 10)")
 
         Dim bResult As Boolean
         Dim lstSeen As List(Of SeenWindow)
@@ -63,6 +67,7 @@ Public Class H2000Tests
         Assert.IsType(Of DBNull)(Execute(sDb, "SELECT EMAIL FROM SCHEDE WHERE PROGEXT = 10"))
         Assert.Equal(-1L, Anonim(sDb, "PS_STO", "CODICE", 1))
         Assert.IsType(Of DBNull)(Execute(sDb, "SELECT COGNOME FROM PS_STO WHERE CODICE = 1"))
+        Assert.Equal(-1L, Anonim(sDb, "PREN", "ID", 100))
         Assert.Equal(0L, Anonim(sDb, "SCHEDE", "PROGEXT", 11))
         Assert.Equal(0L, Anonim(sDb, "SCHEDE", "PROGEXT", 20))
         Assert.Equal("Rossi", Execute(sDb, "SELECT COGNOME FROM PS_STO WHERE CODICE = 2"))
@@ -108,6 +113,8 @@ Public Class H2000Tests
         AddGuest(sDb, 3, 30, DaysAgo(100), True)
         Execute(sDb, "INSERT INTO PRIVACYSIGN VALUES (1, 3, @p0, 730)", DaysAgo(10))
         Execute(sDb, "INSERT INTO PRIVACYSIGN_PRIVACYRULES VALUES (1, 1, 1, -1)")
+        Dim sDettagli As String = Path.Combine(sFolder, "Dettagli.mdb")
+        Execute(sDettagli, "INSERT INTO MATURATI (PROGEXT, NOME, COGNOME) VALUES (10, 'Mario', 'Rossi')")
         Dim sLog As String = Path.Combine(sFolder, "LogGDPR.txt")
         Dim oSecond As New clsFenleTo With {.ISTERME = False}
         Dim lstSeen As List(Of SeenWindow)
@@ -131,6 +138,8 @@ Public Class H2000Tests
 
         Assert.Equal(-1L, Anonim(sDb, "SCHEDE", "PROGEXT", 10))
         Assert.Equal(-1L, Anonim(sDb, "PS_STO", "CODICE", 1))
+        Assert.Equal(-1L, Anonim(sDettagli, "MATURATI", "PROGEXT", 10))
+        Assert.IsType(Of DBNull)(Execute(sDettagli, "SELECT NOME FROM MATURATI"))
         Assert.Equal(0L, Anonim(sDb, "SCHEDE", "PROGEXT", 20))
         Assert.Equal(0L, Anonim(sDb, "SCHEDE", "PROGEXT", 30))
         Assert.Equal(0L, Anonim(sDb, "PS_STO", "CODICE", 3))
@@ -169,6 +178,53 @@ Public Class H2000Tests
         Assert.False(File.Exists(sOldSub))
         Assert.True(File.Exists(sToday))
         Assert.True(File.Exists(sOldTmp))
+    End Sub
+
+    Private Sub Sign(sDb As String, iGuest As Integer, sDataSign As String, ParamArray iRules() As Integer)
+        Execute(sDb, "INSERT INTO PRIVACYSIGN VALUES (@p0, @p0, @p1, 730)", iGuest, sDataSign)
+        For Each iRule As Integer In iRules
+            Execute(sDb, "INSERT INTO PRIVACYSIGN_PRIVACYRULES VALUES (@p0, @p1, @p2, -1)", iGuest * 10 + iRule, iGuest, iRule)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub WorkerBlanksOnlyDocumentsWhereConsentsOrStatisticDaysKeepTheRest()
+        Dim oFenleTo As New clsFenleTo With {.ISTERME = False}
+        Dim sDb As String = Path.Combine(RegisteredH2000(oFenleTo), "H2000n32.mdb")
+        For i As Integer = 0 To 12
+            Setting(sDb, "PERSONALIZZA", "GDPRANONIMI" & i, "-1")
+        Next
+        Setting(sDb, "DESCRIZIONI", "GDPRGGPERS", "30")
+        Setting(sDb, "DESCRIZIONI", "GDPRGGPSISTAT", "365")
+        For iGuest As Integer = 4 To 6
+            Execute(sDb, "INSERT INTO PS_STO (CODICE, DATACREA, COGNOME, DOCUMENTO) VALUES (@p0, @p1, 'Verdi', 'CI')", iGuest, DaysAgo(800))
+        Next
+        ' Rule 2 keeps the guest record, but not its documents.
+        Sign(sDb, 4, DaysAgo(10), 2)
+        ' Rule 3 keeps the documents too.
+        Sign(sDb, 5, DaysAgo(10), 2, 3)
+        ' A consent signed longer ago than SIGNGG days keeps nothing.
+        Sign(sDb, 6, DaysAgo(800), 1, 2, 3)
+        ' Registrations go whole only GDPRGGPSISTAT days after departure.
+        Execute(sDb, "INSERT INTO PS (CODICE, PSSTOCODICE, PARTENZA, COGNOME, DOCUMENTO) VALUES (1, 9, @p0, 'Verdi', 'CI')", DaysAgo(60))
+        Execute(sDb, "INSERT INTO PS (CODICE, PSSTOCODICE, PARTENZA, COGNOME, DOCUMENTO) VALUES (2, 9, @p0, 'Verdi', 'CI')", DaysAgo(400))
+        Dim lstSeen As List(Of SeenWindow)
+        Try
+            oFenleTo.GdprThreadStartAsync()
+            WaitUntil(Function() Execute(sDb, "SELECT VALUE FROM PRIVACYINFO WHERE KEY = 'LASTANONIMDATE'") IsNot Nothing)
+            oFenleTo.GdprThreadStop()
+        Finally
+            lstSeen = CloseMessageWindows()
+        End Try
+        Assert.DoesNotContain(lstSeen, Function(w) w.Title = "ATTENZIONE ERRORE!")
+
+        Assert.Equal("Verdi|", Execute(sDb, "SELECT COGNOME || '|' || IFNULL(DOCUMENTO, '') FROM PS_STO WHERE CODICE = 4"))
+        Assert.Equal("Verdi|CI", Execute(sDb, "SELECT COGNOME || '|' || IFNULL(DOCUMENTO, '') FROM PS_STO WHERE CODICE = 5"))
+        Assert.Equal(-1L, Anonim(sDb, "PS_STO", "CODICE", 6))
+        Assert.Equal("Verdi|", Execute(sDb, "SELECT COGNOME || '|' || IFNULL(DOCUMENTO, '') FROM PS WHERE CODICE = 1"))
+        Assert.Equal(0L, Anonim(sDb, "PS", "CODICE", 1))
+        Assert.Equal(-1L, Anonim(sDb, "PS", "CODICE", 2))
+        Assert.IsType(Of DBNull)(Execute(sDb, "SELECT COGNOME FROM PS WHERE CODICE = 2"))
     End Sub
 
 End Class

@@ -37,7 +37,7 @@ Public Class TermeTests
     End Sub
 
     Private Function Anonim(sDb As String, sTable As String, sWhere As String, ParamArray objValues() As Object) As Long
-        Return CLng(Execute(sDb, "SELECT ANONIM FROM " & sTable & " WHERE " & sWhere, objValues))
+        Return CLng(Execute(sDb, "SELECT ANONIM + 0 FROM " & sTable & " WHERE " & sWhere, objValues))
     End Function
 
     <Fact>
@@ -84,12 +84,13 @@ Public Class TermeTests
     End Sub
 
     <Fact>
-    Public Sub OblioTouchesThatClientOnlyWithoutWaitingOrConsents()
+    Public Sub OblioTouchesThatClientOnlyWithoutWaitingOrConsentsInTheSectionsSwitchedOn()
         Dim oFenleTo As New clsFenleTo With {.ISTERME = True}
         Dim sDb As String = RegisteredTerme(oFenleTo)
         Setting(sDb, "GDPRANONIMI0", "-1")
         Setting(sDb, "GDPRANONIMI2", "-1")
-        Setting(sDb, "GDPRANONIMI3", "-1")
+        ' Only "-1" switches a Terme section on.
+        Setting(sDb, "GDPRANONIMI3", "1")
         Setting(sDb, "GDPRGGPERS", "30")
         AddAppointment(sDb, 5, 5, DaysAgo(1), -1)
         AddHistory(sDb, 5, 5, DaysAgo(1))
@@ -108,7 +109,7 @@ Public Class TermeTests
 
         Assert.True(bResult)
         Assert.Equal(-1L, Anonim(sDb, "APPANAG", "APPID = 5"))
-        Assert.Equal(-1L, Anonim(sDb, "APPANAGSTO", "APPID = 5"))
+        Assert.Equal(0L, Anonim(sDb, "APPANAGSTO", "APPID = 5"))
         Assert.Equal(-1L, Anonim(sDb, "CLI", "ID = 5"))
         Assert.Equal(0L, Anonim(sDb, "APPANAG", "APPID = 6"))
         Assert.Equal(0L, Anonim(sDb, "APPANAGSTO", "APPID = 6"))
