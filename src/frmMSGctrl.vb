@@ -3,97 +3,83 @@ Imports System.Threading
 
 ''' <summary>
 ''' Message window opened by modMessage.ShowMessage, one per message. The caller sets the p_
-''' members, then ShowDialog shows the window and returns when it closes.
+''' members, then ShowDialog shows the window and returns when it closes. Mono's WinForms crashes or
+''' hangs when windows are built or painted on several threads at once, so every message window is
+''' built and shown on one thread that they all share, which runs for the life of the process.
 ''' </summary>
 Friend Class frmMSGctrl
-    Inherits Form
 
     Private Const AUTOCLOSEMS As Integer = 5000
 
-    ''' <summary>
-    ''' Mono's WinForms crashes or hangs when windows are built and painted on several threads at
-    ''' once, so every message window lives on this one thread, which runs for the process.
-    ''' </summary>
     Private Shared m_ctlUiThread As Control
-    Private Shared ReadOnly m_evtUiReady As New ManualResetEvent(False)
+    Private Shared ReadOnly m_objUiLock As New Object
 
     Public p_Title As String
     Public p_Message As String
     Public p_Type As MessageType
     Public p_bAutoClose As Boolean
 
-    Private WithEvents m_tmrClose As New System.Windows.Forms.Timer With {.Interval = AUTOCLOSEMS}
-    Private ReadOnly m_evtClosed As New ManualResetEvent(False)
-
     ''' <summary>
     ''' Starts the message windows' thread the first time it is needed.
     ''' </summary>
     Private Shared Function ctlUiThread() As Control
-        SyncLock m_evtUiReady
+        SyncLock m_objUiLock
             If IsNothing(m_ctlUiThread) Then
-                Dim ctlUi As New Control
+                Dim evtReady As New ManualResetEvent(False)
                 Dim thUi As New Thread(Sub()
-                                           ctlUi.CreateControl()
-                                           m_evtUiReady.Set()
+                                           m_ctlUiThread = New Control
+                                           m_ctlUiThread.CreateControl()
+                                           evtReady.Set()
                                            Application.Run()
                                        End Sub)
                 thUi.IsBackground = True
                 thUi.Start()
-                m_evtUiReady.WaitOne()
-                m_ctlUiThread = ctlUi
+                evtReady.WaitOne()
             End If
             Return m_ctlUiThread
         End SyncLock
     End Function
 
     ''' <summary>
-    ''' Shows the window on the message windows' thread and blocks the calling thread until the
-    ''' window is closed, as a dialog does.
+    ''' Shows the window and blocks the calling thread until it is closed, as a dialog does.
     ''' </summary>
-    Public Shadows Function ShowDialog() As DialogResult
-        ctlUiThread().BeginInvoke(New MethodInvoker(AddressOf Show))
-        m_evtClosed.WaitOne()
-        Return DialogResult
+    Public Function ShowDialog() As DialogResult
+        Dim evtClosed As New ManualResetEvent(False)
+        Dim frmMessage As Form = Nothing
+        ctlUiThread().BeginInvoke(New MethodInvoker(Sub()
+                                                        frmMessage = frmNewWindow()
+                                                        AddHandler frmMessage.FormClosed, Sub() evtClosed.Set()
+                                                        frmMessage.Show()
+                                                    End Sub))
+        evtClosed.WaitOne()
+        Return frmMessage.DialogResult
     End Function
 
-    Public Sub New()
-        StartPosition = FormStartPosition.CenterScreen
-        FormBorderStyle = FormBorderStyle.FixedDialog
-        MinimizeBox = False
-        MaximizeBox = False
-        ClientSize = New Size(420, 140)
-    End Sub
-
-    Protected Overrides Sub OnLoad(e As EventArgs)
-        Text = p_Title
-        Dim lblMessage As New Label With {.Text = p_Message, .Dock = DockStyle.Fill, .TextAlign = ContentAlignment.MiddleCenter}
-        Controls.Add(lblMessage)
+    Private Function frmNewWindow() As Form
+        Dim frmMessage As New Form With {.Text = p_Title, .StartPosition = FormStartPosition.CenterScreen,
+            .FormBorderStyle = FormBorderStyle.FixedDialog, .MinimizeBox = False, .MaximizeBox = False,
+            .ClientSize = New Size(420, 140)}
+        frmMessage.Controls.Add(New Label With {.Text = p_Message, .Dock = DockStyle.Fill, .TextAlign = ContentAlignment.MiddleCenter})
         ' Each type has its own look.
         Select Case p_Type
             Case MessageType.RedAlert
-                BackColor = Color.Red
-                ForeColor = Color.White
+                frmMessage.BackColor = Color.Red
+                frmMessage.ForeColor = Color.White
             Case MessageType.YellowTheme
-                BackColor = Color.Yellow
+                frmMessage.BackColor = Color.Yellow
             Case MessageType.Warning
-                BackColor = Color.Orange
+                frmMessage.BackColor = Color.Orange
             Case MessageType.Notice
-                BackColor = Color.LightSteelBlue
+                frmMessage.BackColor = Color.LightSteelBlue
             Case MessageType.Information
-                BackColor = Color.White
+                frmMessage.BackColor = Color.White
         End Select
-        MyBase.OnLoad(e)
-        m_tmrClose.Enabled = p_bAutoClose
-    End Sub
-
-    Private Sub m_tmrClose_Tick(sender As Object, e As EventArgs) Handles m_tmrClose.Tick
-        Close()
-    End Sub
-
-    Protected Overrides Sub OnFormClosed(e As FormClosedEventArgs)
-        m_tmrClose.Dispose()
-        MyBase.OnFormClosed(e)
-        m_evtClosed.Set()
-    End Sub
+        If p_bAutoClose Then
+            Dim tmrClose As New System.Windows.Forms.Timer With {.Interval = AUTOCLOSEMS, .Enabled = True}
+            AddHandler tmrClose.Tick, Sub() frmMessage.Close()
+            AddHandler frmMessage.FormClosed, Sub() tmrClose.Dispose()
+        End If
+        Return frmMessage
+    End Function
 
 End Class
