@@ -54,13 +54,7 @@ Public Class H2000Tests
         Execute(sDb, "INSERT INTO PRENSCHEDE (ID, PRENOFFERTA_ID, PROGEXT) VALUES (1, 1, 10)")
 
         Dim bResult As Boolean
-        Dim lstSeen As List(Of SeenWindow)
-        Try
-            bResult = oFenleTo.bGdprAnonimH2000(1, True)
-        Finally
-            lstSeen = CloseMessageWindows()
-        End Try
-        Assert.DoesNotContain(lstSeen, Function(w) w.Title = "ATTENZIONE ERRORE!")
+        RunJob(Sub() bResult = oFenleTo.bGdprAnonimH2000(1, True))
 
         Assert.True(bResult)
         Assert.Equal(-1L, Anonim(sDb, "SCHEDE", "PROGEXT", 10))
@@ -88,14 +82,6 @@ Public Class H2000Tests
         End Try
     End Function
 
-    Private Sub WaitUntil(fnDone As Func(Of Boolean))
-        For i As Integer = 1 To 300
-            If fnDone() Then Return
-            Threading.Thread.Sleep(100)
-        Next
-        Assert.True(fnDone(), "timed out")
-    End Sub
-
     <Fact>
     Public Sub WorkerPassAnonymisesOldRecordsOnceADayAndKeepsConsents()
         Dim oFenleTo As New clsFenleTo With {.PROCESSIDENTIFIER = "WORKER", .ISTERME = False}
@@ -117,8 +103,7 @@ Public Class H2000Tests
         Execute(sDettagli, "INSERT INTO MATURATI (PROGEXT, NOME, COGNOME) VALUES (10, 'Mario', 'Rossi')")
         Dim sLog As String = Path.Combine(sFolder, "LogGDPR.txt")
         Dim oSecond As New clsFenleTo With {.ISTERME = False}
-        Dim lstSeen As List(Of SeenWindow)
-        Try
+        RunJob(Sub()
             oFenleTo.GdprThreadStartAsync()
             Assert.True(oFenleTo.bGdprThreadAlive())
             Dim frmInformation As Windows.Forms.Form = WaitForWindow("Stato Anonimizzazione Dati")
@@ -131,10 +116,7 @@ Public Class H2000Tests
             oSecond.GdprThreadStartAsync()
             WaitUntil(Function() LogCount(sLog, "CANCELLAZIONE STORICO XML TERMINATA") = 2)
             oSecond.GdprThreadStop()
-        Finally
-            lstSeen = CloseMessageWindows()
-        End Try
-        Assert.DoesNotContain(lstSeen, Function(w) w.Title = "ATTENZIONE ERRORE!")
+        End Sub)
 
         Assert.Equal(-1L, Anonim(sDb, "SCHEDE", "PROGEXT", 10))
         Assert.Equal(-1L, Anonim(sDb, "PS_STO", "CODICE", 1))
@@ -163,16 +145,12 @@ Public Class H2000Tests
         oFenleTo.AddFreeFilePathFolder(sXml, ".xml", False)
         ' Ignored: the folder is registered already.
         oFenleTo.AddFreeFilePathFolder(sXml, ".tmp", True)
-        Dim lstSeen As List(Of SeenWindow)
-        Try
+        RunJob(Sub()
             Assert.True(oFenleTo.bFreeFileXml(clsFenleTo.H2000DB.GBDB))
             Assert.True(File.Exists(sOld))
             Execute(sDb, "UPDATE PRIVACYINFO SET VALUE = @p0", DaysAgo(7))
             Assert.True(oFenleTo.bFreeFileXml(clsFenleTo.H2000DB.GBDB))
-        Finally
-            lstSeen = CloseMessageWindows()
-        End Try
-        Assert.DoesNotContain(lstSeen, Function(w) w.Title = "ATTENZIONE ERRORE!")
+        End Sub)
 
         Assert.False(File.Exists(sOld))
         Assert.False(File.Exists(sOldSub))
@@ -208,15 +186,11 @@ Public Class H2000Tests
         ' Registrations go whole only GDPRGGPSISTAT days after departure.
         Execute(sDb, "INSERT INTO PS (CODICE, PSSTOCODICE, PARTENZA, COGNOME, DOCUMENTO) VALUES (1, 9, @p0, 'Verdi', 'CI')", DaysAgo(60))
         Execute(sDb, "INSERT INTO PS (CODICE, PSSTOCODICE, PARTENZA, COGNOME, DOCUMENTO) VALUES (2, 9, @p0, 'Verdi', 'CI')", DaysAgo(400))
-        Dim lstSeen As List(Of SeenWindow)
-        Try
+        RunJob(Sub()
             oFenleTo.GdprThreadStartAsync()
             WaitUntil(Function() Execute(sDb, "SELECT VALUE FROM PRIVACYINFO WHERE KEY = 'LASTANONIMDATE'") IsNot Nothing)
             oFenleTo.GdprThreadStop()
-        Finally
-            lstSeen = CloseMessageWindows()
-        End Try
-        Assert.DoesNotContain(lstSeen, Function(w) w.Title = "ATTENZIONE ERRORE!")
+        End Sub)
 
         Assert.Equal("Verdi|", Execute(sDb, "SELECT COGNOME || '|' || IFNULL(DOCUMENTO, '') FROM PS_STO WHERE CODICE = 4"))
         Assert.Equal("Verdi|CI", Execute(sDb, "SELECT COGNOME || '|' || IFNULL(DOCUMENTO, '') FROM PS_STO WHERE CODICE = 5"))

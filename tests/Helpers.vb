@@ -83,6 +83,31 @@ Public Module Helpers
         Return lstSeen
     End Function
 
+    ''' <summary>
+    ''' Runs a job, closes the message windows it opened, also when it fails, and checks that none of
+    ''' them told of an error.
+    ''' </summary>
+    Public Sub RunJob(subJob As Action)
+        Dim lstSeen As List(Of SeenWindow)
+        Try
+            subJob()
+        Finally
+            lstSeen = CloseMessageWindows()
+        End Try
+        Assert.DoesNotContain(lstSeen, Function(w) w.Title = "ATTENZIONE ERRORE!")
+    End Sub
+
+    ''' <summary>
+    ''' Waits up to 30 seconds for fnDone to hold.
+    ''' </summary>
+    Public Sub WaitUntil(fnDone As Func(Of Boolean))
+        For i As Integer = 1 To 300
+            If fnDone() Then Return
+            Thread.Sleep(100)
+        Next
+        Assert.True(fnDone(), "timed out")
+    End Sub
+
     Public Function NewFolder() As String
         Dim sFolder As String = Path.Combine(Path.GetTempPath(), "fenleto-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(sFolder)

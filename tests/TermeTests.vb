@@ -57,18 +57,11 @@ Public Class TermeTests
         AddHistory(sDb, 3, 1, DaysAgo(5))
         AddClient(sDb, 1, DaysAgo(400), False)
         AddClient(sDb, 2, DaysAgo(400), True)
-        Dim lstSeen As List(Of SeenWindow)
-        Try
+        RunJob(Sub()
             oFenleTo.GdprThreadStartAsync()
-            For i As Integer = 1 To 300
-                If Execute(sDb, "SELECT VALUE FROM PRIVACYINFO WHERE KEY = 'LASTANONIMDATE'") IsNot Nothing Then Exit For
-                Threading.Thread.Sleep(100)
-            Next
+            WaitUntil(Function() Execute(sDb, "SELECT VALUE FROM PRIVACYINFO WHERE KEY = 'LASTANONIMDATE'") IsNot Nothing)
             oFenleTo.GdprThreadStop()
-        Finally
-            lstSeen = CloseMessageWindows()
-        End Try
-        Assert.DoesNotContain(lstSeen, Function(w) w.Title = "ATTENZIONE ERRORE!")
+        End Sub)
 
         Assert.Equal(-1L, Anonim(sDb, "APPANAG", "APPID = 1"))
         Assert.IsType(Of DBNull)(Execute(sDb, "SELECT COGNOME FROM APPANAG WHERE APPID = 1"))
@@ -99,13 +92,7 @@ Public Class TermeTests
         AddHistory(sDb, 6, 6, DaysAgo(1))
         AddClient(sDb, 6, DaysAgo(2), False)
         Dim bResult As Boolean
-        Dim lstSeen As List(Of SeenWindow)
-        Try
-            bResult = oFenleTo.bGdprAnonimTerme(5, True)
-        Finally
-            lstSeen = CloseMessageWindows()
-        End Try
-        Assert.DoesNotContain(lstSeen, Function(w) w.Title = "ATTENZIONE ERRORE!")
+        RunJob(Sub() bResult = oFenleTo.bGdprAnonimTerme(5, True))
 
         Assert.True(bResult)
         Assert.Equal(-1L, Anonim(sDb, "APPANAG", "APPID = 5"))
