@@ -685,7 +685,7 @@ Public Class clsFenleTo
                 Dim bContinue As Boolean = True
 
                 If Not IsDBNull(dtRowTmp.Item("DATA_P_SCH")) Then
-                    If dtDateField(dtRowTmp.Item("DATA_P_SCH")) < dtDateField(dtTable.Rows(0).Item("DATA_P_GEN")) Then
+                    If dtDateField(dtRowTmp.Item("DATA_P_SCH")) > dtDateField(dtTable.Rows(0).Item("DATA_P_GEN")) Then
                         bContinue = False
                     End If
                 End If
@@ -787,7 +787,7 @@ Public Class clsFenleTo
                 Dim bContinue As Boolean = True
 
                 If Not IsDBNull(dtRowTmp.Item("DATA_P_SCH")) Then
-                    If dtDateField(dtRowTmp.Item("DATA_P_SCH")) < dtDateField(dtTable.Rows(0).Item("DATA_P_GEN")) Then
+                    If dtDateField(dtRowTmp.Item("DATA_P_SCH")) > dtDateField(dtTable.Rows(0).Item("DATA_P_GEN")) Then
                         bContinue = False
                     End If
                 End If
@@ -890,6 +890,7 @@ Public Class clsFenleTo
             dtRowTmp = lstPsTmp(i)
             iProg = iIntField(dtRowTmp.Item("PROG"))
             sTipoSc = sStringField(dtRowTmp.Item("TIPOSC"))
+            lstTmpSecond = New List(Of DataRow)
             Try
                 ' "P" rows match the main scheda by PROGRESSIVO with PROG_S empty; "S" rows match
                 ' by PROG_S.
@@ -1560,7 +1561,7 @@ Public Class clsFenleTo
                 dtTmp = dtSignedRules.AsEnumerable.Where(Function(dtRowTmp) dtRowTmp.Item("FKPS_STO").Equals(dtRow.Item("PSSTOCODICE")) And dtRowTmp.Item("DATASIGN").Equals(dtDatasign)) _
                     .OrderByDescending(Function(dtRowTmp) dtRowTmp.Item("DATASIGN")).ThenByDescending(Function(dtRowTmp) dtRowTmp.Item("IDSIGN")).Select(Function(dtRowTmp) dtRowTmp).CopyToDataTable
                 If dtTmp.Rows.Count > 0 Then
-                    If Not DateValue(Now) > CDate(dtTmp.Rows(0).Item("DATASIGN")).AddDays(CInt(dtTmp.Rows(0).Item("SIGNGG"))) Then
+                    If Not DateValue(Now) > CDate(dtTmp.Rows(0).Item("DATASIGN")).AddDays(iIntField(dtTmp.Rows(0).Item("SIGNGG"))) Then
                         If Not bAnonimDoc Then
                             For i = 0 To dtTmp.Rows.Count - 1
                                 Select Case CInt(dtTmp.Rows(i).Item("FKCODRULES"))
@@ -1589,7 +1590,7 @@ Public Class clsFenleTo
                 dtTmp = dtSignedRules.AsEnumerable.Where(Function(dtRowTmp) dtRowTmp.Item("FKPS_STO").Equals(dtRow.Item("PSSTOCODICE_SCH")) And dtRowTmp.Item("DATASIGN").Equals(dtDatasign)) _
                     .OrderByDescending(Function(dtRowTmp) dtRowTmp.Item("DATASIGN")).ThenByDescending(Function(dtRowTmp) dtRowTmp.Item("IDSIGN")).Select(Function(dtRowTmp) dtRowTmp).CopyToDataTable
                 If dtTmp.Rows.Count > 0 Then
-                    If Not DateValue(Now) > CDate(dtTmp.Rows(0).Item("DATASIGN")).AddDays(CInt(dtTmp.Rows(0).Item("SIGNGG"))) Then
+                    If Not DateValue(Now) > CDate(dtTmp.Rows(0).Item("DATASIGN")).AddDays(iIntField(dtTmp.Rows(0).Item("SIGNGG"))) Then
                         If Not bAnonimDoc Then
                             For i = 0 To dtTmp.Rows.Count - 1
                                 Select Case CInt(dtTmp.Rows(i).Item("FKCODRULES"))

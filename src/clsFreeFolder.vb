@@ -84,10 +84,8 @@ Public Class clsFreeFolder
     Public Function bClearFolder() As Boolean
         Dim lstFiles As New List(Of String)
         Try
-            Dim eX1 As Exception
-
-            ' If listing fails, the list stays empty, nothing is deleted and the method still
-            ' returns True.
+            ' If listing fails, the error goes to the handler below, which logs it and returns
+            ' False.
             Try
                 If m_bAllFile = False Then
                     ' Filter mode searches subfolders too, and all-files mode reads only the top
@@ -99,7 +97,7 @@ Public Class clsFreeFolder
 
                 End If
             Catch ex As Exception
-                eX1 = ex
+                Throw
             End Try
 
             ' A file that cannot be removed is logged and skipped, so one locked file does not
@@ -129,7 +127,7 @@ Public Class clsFreeFolder
 
             End If
         Catch eX As Exception
-            If iTry < 10 Then
+            If iTry > 0 Then
                 If Not bTryKillFile(sFilePath, iTry - 1) Then
                     Return False
                 End If

@@ -192,7 +192,7 @@ Module modDati
                 If bDbConOpenClose(True, dbtype) Then
                     Dim cmdCommand As New OleDb.OleDbCommand
                     With cmdCommand
-                        .CommandText = "SELECT * FROM PRIVACY RULES ORDER BY CODRULE ASC"
+                        .CommandText = "SELECT * FROM PRIVACYRULES ORDER BY CODRULE ASC"
                         .Connection = m_DbDic(dbtype)
                         Dim dtrResult As OleDb.OleDbDataReader = .ExecuteReader()
                         With dtrResult

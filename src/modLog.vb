@@ -33,7 +33,7 @@ Module modLog
 
             Dim sw As StreamWriter
             Dim sPath As String = m_sLogFolderPath
-            If Not sPath.Substring(sPath.Length - 1).Equals("/") Then
+            If Not sPath.Substring(sPath.Length - 1).Equals("/") And Not sPath.Contains("LogGDPR.txt") Then
                 sPath += "/"
             End If
             ' Both a folder and a full path to LogGDPR.txt are accepted. "C:/log" becomes
@@ -44,10 +44,13 @@ Module modLog
 
             sw = OpenFileLog(sPath)
             If Not IsNothing(sw) Then
-                ' Line format is "[dd/MM/yyyyTHH:mm:ss][process id] : message".
-                sw.WriteLine("[" + Format(Now, "dd/MM/yyyyTHH:mm:ss") + "]" + "[" & m_sIdentiFier & "]" + " : " + sStrToWrite)
+                Try
+                    ' Line format is "[dd/MM/yyyyTHH:mm:ss][process id] : message".
+                    sw.WriteLine("[" + Format(Now, "dd/MM/yyyyTHH:mm:ss") + "]" + "[" & m_sIdentiFier & "]" + " : " + sStrToWrite)
+                Finally
+                    sw.Close()
+                End Try
             End If
-            sw.Close()
 
         Catch ex As Exception
         End Try

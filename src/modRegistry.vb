@@ -362,7 +362,7 @@ Module modRegistry
         regKey.SetValue("Path", sSecurePathToAdd)
         regKey.SetValue("AllowSubfolders", 1)
         regKey.SetValue("Description", sKeyDescription)
-        regKey.SetValue("Date", DateTime.Now.ToString("dd.MM.yyyy hh:mm"))
+        regKey.SetValue("Date", DateTime.Now.ToString("dd.MM.yyyy HH:mm"))
         regKey.Close()
 
     End Sub
@@ -374,7 +374,9 @@ Module modRegistry
     ''' <param name="sKeyPath">Percorso della chiave da controllare sotto la sua root base</param>
     ''' <returns>Boolean</returns>
     Public Function RegistryKeyExist(ByVal regLocation As REGISTRYLOCATION, ByVal sKeyPath As String) As Boolean
-        Return Not OpenRegistryKey(regLocation, sKeyPath) Is Nothing
+        Using regKey As RegistryKey = OpenRegistryKey(regLocation, sKeyPath)
+            Return Not regKey Is Nothing
+        End Using
     End Function
 
     ''' <summary>
@@ -386,18 +388,19 @@ Module modRegistry
     ''' <returns>Boolean</returns>
     Private Function RegistrySecurePathKeyExist(ByVal regLocation As REGISTRYLOCATION, ByVal sKeyPath As String, ByVal sPathToAdd As String) As Boolean
 
-        Dim regKey As RegistryKey = OpenRegistryKey(regLocation, sKeyPath)
-        If Not regKey Is Nothing Then
-            If Not regKey.GetValue("Path") Is Nothing Then
-                ' The comparison is case-insensitive only. "C:\dir" and "C:\dir\" count as
-                ' different paths, so both can end up registered.
-                If regKey.GetValue("Path").ToString.ToLower.Equals(sPathToAdd.ToLower) Then
-                    Return True
-                Else
-                    Return False
+        Using regKey As RegistryKey = OpenRegistryKey(regLocation, sKeyPath)
+            If Not regKey Is Nothing Then
+                If Not regKey.GetValue("Path") Is Nothing Then
+                    ' The comparison is case-insensitive only. "C:\dir" and "C:\dir\" count as
+                    ' different paths, so both can end up registered.
+                    If regKey.GetValue("Path").ToString.ToLower.Equals(sPathToAdd.ToLower) Then
+                        Return True
+                    Else
+                        Return False
+                    End If
                 End If
             End If
-        End If
+        End Using
         Return False
 
     End Function

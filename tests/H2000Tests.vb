@@ -170,7 +170,8 @@ Public Class H2000Tests
         Dim oFenleTo As New clsFenleTo With {.ISTERME = False}
         Dim sDb As String = Path.Combine(RegisteredH2000(oFenleTo), "H2000n32.mdb")
         For i As Integer = 0 To 12
-            Setting(sDb, "PERSONALIZZA", "GDPRANONIMI" & i, "-1")
+            ' Section 1 off: waiting schede stay, and linked to their guests.
+            Setting(sDb, "PERSONALIZZA", "GDPRANONIMI" & i, If(i = 1, "0", "-1"))
         Next
         Setting(sDb, "DESCRIZIONI", "GDPRGGPERS", "30")
         Setting(sDb, "DESCRIZIONI", "GDPRGGPSISTAT", "365")
@@ -186,6 +187,13 @@ Public Class H2000Tests
         ' Registrations go whole only GDPRGGPSISTAT days after departure.
         Execute(sDb, "INSERT INTO PS (CODICE, PSSTOCODICE, PARTENZA, COGNOME, DOCUMENTO) VALUES (1, 9, @p0, 'Verdi', 'CI')", DaysAgo(60))
         Execute(sDb, "INSERT INTO PS (CODICE, PSSTOCODICE, PARTENZA, COGNOME, DOCUMENTO) VALUES (2, 9, @p0, 'Verdi', 'CI')", DaysAgo(400))
+        ' A consent with no SIGNGG keeps nothing.
+        Execute(sDb, "INSERT INTO PRIVACYSIGN VALUES (8, 8, @p0, NULL)", DaysAgo(10))
+        Execute(sDb, "INSERT INTO PS (CODICE, PSSTOCODICE, PARTENZA, COGNOME, DOCUMENTO) VALUES (3, 8, @p0, 'Verdi', 'CI')", DaysAgo(400))
+        ' The guest's newest scheda counts, here the regular one after an old waiting one.
+        Execute(sDb, "INSERT INTO PS_STO (CODICE, DATACREA, COGNOME) VALUES (7, @p0, 'Verdi')", DaysAgo(800))
+        Execute(sDb, "INSERT INTO WSCHEDE (PROGEXT, CODICEPSSTO, DATA_P_GEN) VALUES (70, 7, @p0)", DaysAgo(400))
+        Execute(sDb, "INSERT INTO SCHEDE (PROGEXT, CODICEPSSTO, DATA_P_GEN) VALUES (71, 7, @p0)", DaysAgo(5))
         RunJob(Sub()
             oFenleTo.GdprThreadStartAsync()
             WaitUntil(Function() Execute(sDb, "SELECT VALUE FROM PRIVACYINFO WHERE KEY = 'LASTANONIMDATE'") IsNot Nothing)
@@ -199,6 +207,8 @@ Public Class H2000Tests
         Assert.Equal(0L, Anonim(sDb, "PS", "CODICE", 1))
         Assert.Equal(-1L, Anonim(sDb, "PS", "CODICE", 2))
         Assert.IsType(Of DBNull)(Execute(sDb, "SELECT COGNOME FROM PS WHERE CODICE = 2"))
+        Assert.Equal(-1L, Anonim(sDb, "PS", "CODICE", 3))
+        Assert.Equal(0L, Anonim(sDb, "PS_STO", "CODICE", 7))
     End Sub
 
 End Class
