@@ -86,19 +86,15 @@ Public Class clsFreeFolder
         Try
             ' If listing fails, the error goes to the handler below, which logs it and returns
             ' False.
-            Try
-                If m_bAllFile = False Then
-                    ' Filter mode searches subfolders too, and all-files mode reads only the top
-                    ' folder. GetExtension keeps the dot, so filters must look like ".txt", and
-                    ' Contains matches case-sensitively.
-                    lstFiles = Directory.GetFiles(m_sFolderPath, "*.*", searchOption:=SearchOption.AllDirectories).Where(Function(s) m_lstFileFilter.Contains(Path.GetExtension(s))).ToList
-                Else
-                    lstFiles = Directory.GetFiles(m_sFolderPath).ToList
+            If m_bAllFile = False Then
+                ' Filter mode searches subfolders too, and all-files mode reads only the top
+                ' folder. GetExtension keeps the dot, so filters must look like ".txt", and
+                ' Contains matches case-sensitively.
+                lstFiles = Directory.GetFiles(m_sFolderPath, "*.*", searchOption:=SearchOption.AllDirectories).Where(Function(s) m_lstFileFilter.Contains(Path.GetExtension(s))).ToList
+            Else
+                lstFiles = Directory.GetFiles(m_sFolderPath).ToList
 
-                End If
-            Catch ex As Exception
-                Throw
-            End Try
+            End If
 
             ' A file that cannot be removed is logged and skipped, so one locked file does not
             ' stop the rest.
