@@ -103,10 +103,10 @@ Public Class clsFenleTo
     Dim m_lstNotAnonimPs As New List(Of Integer)
     Dim m_lstNotAnonimPsOnlyDoc As New List(Of Integer)
     Dim m_lstNotAnonimRoaming As New List(Of Integer)
-    Dim m_lstNotAnonimPstSto As New List(Of Integer)
-    Dim m_lstNotAnonimPstSto32 As New List(Of Integer)
-    Dim m_lstNotAnonimPstStoOnlyDoc As New List(Of Integer)
-    Dim m_lstNotAnonimPstSto32OnlyDoc As New List(Of Integer)
+    Dim m_lstNotAnonimPsSto As New List(Of Integer)
+    Dim m_lstNotAnonimPsSto32 As New List(Of Integer)
+    Dim m_lstNotAnonimPsStoOnlyDoc As New List(Of Integer)
+    Dim m_lstNotAnonimPsSto32OnlyDoc As New List(Of Integer)
     Dim m_lstNotAnonimSchede As New List(Of Integer)
     Dim m_lstNotAnonimDelSchede As New List(Of Integer)
     Dim m_lstNotAnonimDelSchedeSave As New List(Of Integer)
@@ -247,10 +247,10 @@ Public Class clsFenleTo
         Dim lstAnonimPsTmp As New List(Of Integer)
         Dim lstAnonimPsOnlyDocTmp As New List(Of Integer)
         Dim lstAnonimRoamingTmp As New List(Of Integer)
-        Dim lstAnonimPstStoTmp As New List(Of Integer)
-        Dim lstAnonimPstSto32Tmp As New List(Of Integer)
-        Dim lstAnonimPstStoOnlyDocTmp As New List(Of Integer)
-        Dim lstAnonimPstSto32OnlyDocTmp As New List(Of Integer)
+        Dim lstAnonimPsStoTmp As New List(Of Integer)
+        Dim lstAnonimPsSto32Tmp As New List(Of Integer)
+        Dim lstAnonimPsStoOnlyDocTmp As New List(Of Integer)
+        Dim lstAnonimPsSto32OnlyDocTmp As New List(Of Integer)
         Dim lstAnonimSchedeTmp As New List(Of Integer)
         Dim lstAnonimDelSchedeTmp As New List(Of Integer)
         Dim lstAnonimDelSchedeSaveTmp As New List(Of Integer)
@@ -271,7 +271,7 @@ Public Class clsFenleTo
             WriteLog("ANONIMIZZAZIONE INIZIATA", False)
             ShowMessage("Anonimizzazione Dati Iniziata", "Attenzione!" & sOblio, MessageType.Notice, False)
             'gdpr GDPRANONIMI12 = nuovo flag indipendente dall'archiviazione dell anagrafica.
-            Dim bAnonimizzazioneDBStorico As Boolean = bH2000Setting(GDPRANONIMI & ANONIMIH2000.ANONIMIRTLOTTERY)
+            Dim bRtLottery As Boolean = bH2000Setting(GDPRANONIMI & ANONIMIH2000.ANONIMIRTLOTTERY)
             ' Consents are loaded once, so every section is judged against the same snapshot.
             Dim dtSignedRulesH2000 As DataTable = LoadConsents(H2000DB.GBDB)
             ' Each section first collects qualifying codes into a fresh list and only then writes
@@ -280,81 +280,81 @@ Public Class clsFenleTo
                 WriteLog("ANONIMIZZAZIONE DELSCHEDESAVE", False)
                 ShowMessage("Anonimizzazione Schede Cancellate (Save)", "Stato Anonimizzazione Dati" & sOblio, MessageType.Information, True)
                 AnonimSchede(dtSignedRulesH2000, TABLETYPEH2000.DELSCHEDE, H2000DB.SAVE, lstAnonimDelSchedeSaveTmp, m_lstNotAnonimDelSchedeSave, iCodPsSto, bOblio, -1)
-                bAnonimDb(H2000DB.SAVE, TABLETYPEH2000.DELSCHEDE, lstAnonimDelSchedeSaveTmp, bAnonimizzazioneDBStorico)
+                bAnonimDb(H2000DB.SAVE, TABLETYPEH2000.DELSCHEDE, lstAnonimDelSchedeSaveTmp, bRtLottery)
             End If
 
             If bH2000Setting(GDPRANONIMI & ANONIMIH2000.ANONIMIDELSCHEDE) Or bOblio Then
                 WriteLog("ANONIMIZZAZIONE DELSCHEDE", False)
                 ShowMessage("Anonimizzazione Schede Cancellate", "Stato Anonimizzazione Dati" & sOblio, MessageType.Information, True)
                 AnonimSchede(dtSignedRulesH2000, TABLETYPEH2000.DELSCHEDE, H2000DB.GBDB, lstAnonimDelSchedeTmp, m_lstNotAnonimDelSchede, iCodPsSto, bOblio, -1)
-                bAnonimDb(H2000DB.GBDB, TABLETYPEH2000.DELSCHEDE, lstAnonimDelSchedeTmp, bAnonimizzazioneDBStorico)
+                bAnonimDb(H2000DB.GBDB, TABLETYPEH2000.DELSCHEDE, lstAnonimDelSchedeTmp, bRtLottery)
             End If
 
             If bH2000Setting(GDPRANONIMI & ANONIMIH2000.ANONIMISCHEDE) Or bOblio Then
                 WriteLog("ANONIMIZZAZIONE SCHEDE", False)
                 ShowMessage("Anonimizzazione Schede", "Stato Anonimizzazione Dati" & sOblio, MessageType.Information, True)
                 AnonimSchede(dtSignedRulesH2000, TABLETYPEH2000.SCHEDE, H2000DB.GBDB, lstAnonimSchedeTmp, m_lstNotAnonimSchede, iCodPsSto, bOblio, -1)
-                bAnonimDb(H2000DB.GBDB, TABLETYPEH2000.SCHEDE, lstAnonimSchedeTmp, bAnonimizzazioneDBStorico)
+                bAnonimDb(H2000DB.GBDB, TABLETYPEH2000.SCHEDE, lstAnonimSchedeTmp, bRtLottery)
             End If
 
             If bH2000Setting(GDPRANONIMI & ANONIMIH2000.ANONIMIWOFFERTE) Or bOblio Then
                 WriteLog("ANONIMIZZAZIONE WOFFERTE", False)
                 ShowMessage("Anonimizzazione Offerte Edea", "Stato Anonimizzazione Dati" & sOblio, MessageType.Information, True)
                 AnonimSchede(dtSignedRulesH2000, TABLETYPEH2000.WOFFERTE, H2000DB.GBDB, lstAnonimWOfferteTmp, m_lstNotAnonimWOfferte, iCodPsSto, bOblio, -1)
-                bAnonimDb(H2000DB.GBDB, TABLETYPEH2000.WOFFERTE, lstAnonimWOfferteTmp, bAnonimizzazioneDBStorico)
+                bAnonimDb(H2000DB.GBDB, TABLETYPEH2000.WOFFERTE, lstAnonimWOfferteTmp, bRtLottery)
             End If
 
             If bH2000Setting(GDPRANONIMI & ANONIMIH2000.ANONIMIWSCHEDE) Or bOblio Then
                 WriteLog("ANONIMIZZAZIONE WSCHEDE", False)
                 ShowMessage("Anonimizzazione Schede Waiting", "Stato Anonimizzazione Dati" & sOblio, MessageType.Information, True)
                 AnonimSchede(dtSignedRulesH2000, TABLETYPEH2000.WSCHEDE, H2000DB.GBDB, lstAnonimWSchedeTmp, m_lstNotAnonimWSchede, iCodPsSto, bOblio, -1)
-                bAnonimDb(H2000DB.GBDB, TABLETYPEH2000.WSCHEDE, lstAnonimWSchedeTmp, bAnonimizzazioneDBStorico)
+                bAnonimDb(H2000DB.GBDB, TABLETYPEH2000.WSCHEDE, lstAnonimWSchedeTmp, bRtLottery)
             End If
 
             If bH2000Setting(GDPRANONIMI & ANONIMIH2000.ANONIMIMATURATI) Or bOblio Then
                 WriteLog("ANONIMIZZAZIONE MATURATI", False)
                 ShowMessage("Anonimizzazione Maturati", "Stato Anonimizzazione Dati" & sOblio, MessageType.Information, True)
                 AnonimMaturati(dtSignedRulesH2000, lstAnonimMaturatiTmp, m_lstNotMaturati, iCodPsSto, bOblio)
-                bAnonimDb(H2000DB.DETTAGLI, TABLETYPEH2000.MATURATI, lstAnonimMaturatiTmp, bAnonimizzazioneDBStorico)
+                bAnonimDb(H2000DB.DETTAGLI, TABLETYPEH2000.MATURATI, lstAnonimMaturatiTmp, bRtLottery)
             End If
 
             If bH2000Setting(GDPRANONIMI & ANONIMIH2000.ANONIMIPRENEDEA) Or bOblio Then
                 WriteLog("ANONIMIZZAZIONE PRENEDEA", False)
                 ShowMessage("Anonimizzazione Prenotazioni Edea", "Stato Anonimizzazione Dati" & sOblio, MessageType.Information, True)
                 AnonimPrenOfferte(dtSignedRulesH2000, lstAnonimPrenOfferteTmp, m_lstNotPrenOfferte, iCodPsSto, bOblio)
-                bAnonimDb(H2000DB.GBDB, TABLETYPEH2000.PREN, lstAnonimPrenOfferteTmp, bAnonimizzazioneDBStorico)
+                bAnonimDb(H2000DB.GBDB, TABLETYPEH2000.PREN, lstAnonimPrenOfferteTmp, bRtLottery)
             End If
 
             If bH2000Setting(GDPRANONIMI & ANONIMIH2000.ANONIMIROAMING) Or bOblio Then
                 WriteLog("ANONIMIZZAZIONE ROOMING", False)
                 ShowMessage("Anonimizzazione Rooming", "Stato Anonimizzazione Dati" & sOblio, MessageType.Information, True)
                 AnonimRoaming(dtSignedRulesH2000, lstAnonimRoamingTmp, m_lstNotAnonimRoaming, iCodPsSto, bOblio)
-                bAnonimDb(H2000DB.GBDB, TABLETYPEH2000.ROAMING, lstAnonimRoamingTmp, bAnonimizzazioneDBStorico)
+                bAnonimDb(H2000DB.GBDB, TABLETYPEH2000.ROAMING, lstAnonimRoamingTmp, bRtLottery)
             End If
 
             If bH2000Setting(GDPRANONIMI & ANONIMIH2000.ANONIMIPS) Or bOblio Then
                 WriteLog("ANONIMIZZAZIONE PS", False)
                 ShowMessage("Anonimizzazione PS", "Stato Anonimizzazione Dati" & sOblio, MessageType.Information, True)
                 AnonimPs(dtSignedRulesH2000, lstAnonimPsTmp, m_lstNotAnonimPs, lstAnonimPsOnlyDocTmp, m_lstNotAnonimPsOnlyDoc, iCodPsSto, bOblio, -1)
-                bAnonimDb(H2000DB.GBDB, TABLETYPEH2000.PS, lstAnonimPsTmp, bAnonimizzazioneDBStorico)
-                bAnonimDb(H2000DB.GBDB, TABLETYPEH2000.PSONLYDOC, lstAnonimPsOnlyDocTmp, bAnonimizzazioneDBStorico)
+                bAnonimDb(H2000DB.GBDB, TABLETYPEH2000.PS, lstAnonimPsTmp, bRtLottery)
+                bAnonimDb(H2000DB.GBDB, TABLETYPEH2000.PSONLYDOC, lstAnonimPsOnlyDocTmp, bRtLottery)
             End If
 
             If bH2000Setting(GDPRANONIMI & ANONIMIH2000.ANONIMIPSSTO) Or bOblio Then
                 WriteLog("ANONIMIZZAZIONE PSSTO", False)
                 ShowMessage("Anonimizzazione Ps Sto", "Stato Anonimizzazione Dati" & sOblio, MessageType.Information, True)
-                AnonimPsSto(H2000DB.GBDB, dtSignedRulesH2000, lstAnonimPstStoTmp, m_lstNotAnonimPstSto, lstAnonimPstStoOnlyDocTmp, m_lstNotAnonimPstStoOnlyDoc, iCodPsSto, bOblio)
-                bAnonimDb(H2000DB.GBDB, TABLETYPEH2000.PS_STO, lstAnonimPstStoTmp, bAnonimizzazioneDBStorico)
-                bAnonimDb(H2000DB.GBDB, TABLETYPEH2000.PS_STOONLYDOC, lstAnonimPstStoOnlyDocTmp, bAnonimizzazioneDBStorico)
+                AnonimPsSto(H2000DB.GBDB, dtSignedRulesH2000, lstAnonimPsStoTmp, m_lstNotAnonimPsSto, lstAnonimPsStoOnlyDocTmp, m_lstNotAnonimPsStoOnlyDoc, iCodPsSto, bOblio)
+                bAnonimDb(H2000DB.GBDB, TABLETYPEH2000.PS_STO, lstAnonimPsStoTmp, bRtLottery)
+                bAnonimDb(H2000DB.GBDB, TABLETYPEH2000.PS_STOONLYDOC, lstAnonimPsStoOnlyDocTmp, bRtLottery)
 
                 ' PSSTO32 is optional and is processed only when a connection for it was
                 ' registered.
                 If Not IsNothing(GetDbConnection(H2000DB.PSSTO32)) Then
                     WriteLog("ANONIMIZZAZIONE PSSTO32", False)
                     ShowMessage("Anonimizzazione PsSto32", "Stato Anonimizzazione Dati" & sOblio, MessageType.Information, True)
-                    AnonimPsSto(H2000DB.PSSTO32, dtSignedRulesH2000, lstAnonimPstSto32Tmp, m_lstNotAnonimPstSto32, lstAnonimPstSto32OnlyDocTmp, m_lstNotAnonimPstSto32OnlyDoc, iCodPsSto, bOblio)
-                    bAnonimDb(H2000DB.PSSTO32, TABLETYPEH2000.PS_STO, lstAnonimPstSto32Tmp, bAnonimizzazioneDBStorico)
-                    bAnonimDb(H2000DB.PSSTO32, TABLETYPEH2000.PS_STOONLYDOC, lstAnonimPstSto32OnlyDocTmp, bAnonimizzazioneDBStorico)
+                    AnonimPsSto(H2000DB.PSSTO32, dtSignedRulesH2000, lstAnonimPsSto32Tmp, m_lstNotAnonimPsSto32, lstAnonimPsSto32OnlyDocTmp, m_lstNotAnonimPsSto32OnlyDoc, iCodPsSto, bOblio)
+                    bAnonimDb(H2000DB.PSSTO32, TABLETYPEH2000.PS_STO, lstAnonimPsSto32Tmp, bRtLottery)
+                    bAnonimDb(H2000DB.PSSTO32, TABLETYPEH2000.PS_STOONLYDOC, lstAnonimPsSto32OnlyDocTmp, bRtLottery)
 
                 End If
 
@@ -384,7 +384,7 @@ Public Class clsFenleTo
             WriteLog("ANONIMIZZAZIONE TERME INIZIATA", False)
             ShowMessage("Anonimizzazione Dati Iniziata", "Attenzione!", MessageType.Notice, False)
 
-            Dim bAnonimizzazioneDBStorico As Boolean = bTermeSetting(GDPRANONIMI & ANONIMIH2000.ANONIMIRTLOTTERY)
+            Dim bRtLottery As Boolean = bTermeSetting(GDPRANONIMI & ANONIMIH2000.ANONIMIRTLOTTERY)
 
             dtSignedRulesTerme = LoadConsents(H2000DB.TERME)
             ' H2000 consents are loaded when the hotel database is registered; otherwise Nothing
@@ -654,20 +654,20 @@ Public Class clsFenleTo
 
     Private Sub SetValuePsStoSchede(ByRef dtSchede As DataTable, ByRef lstPsTmp As List(Of DataRow), tbType As TABLETYPEH2000)
         Dim i As Integer
-        Dim codSs As Integer
+        Dim iCodPsSto As Integer
         Dim dtRowTmp As DataRow
         Dim dtTable As DataTable
         Dim lstTmpSecond As New List(Of DataRow)
 
         For i = 0 To lstPsTmp.Count - 1
             dtRowTmp = lstPsTmp(i)
-            codSs = iIntField(dtRowTmp.Item("CODICE"))
+            iCodPsSto = iIntField(dtRowTmp.Item("CODICE"))
 
             lstTmpSecond = New List(Of DataRow)
             Try
                 ' Equals compares boxed types, so CODICEPSSTO must arrive as Int32 for any row to
                 ' match.
-                lstTmpSecond = dtSchede.AsEnumerable().Where(Function(dtRow) dtRow.Item("CODICEPSSTO").Equals(codSs)).Select(Function(dtRow) dtRow).ToList
+                lstTmpSecond = dtSchede.AsEnumerable().Where(Function(dtRow) dtRow.Item("CODICEPSSTO").Equals(iCodPsSto)).Select(Function(dtRow) dtRow).ToList
             Catch ex As Exception
                 WriteLog("Message : " & ex.Message & "---" & ex.StackTrace, True)
             End Try
@@ -1855,19 +1855,19 @@ Public Class clsFenleTo
             If sTmp.Length > 0 Then sTmp += "|"
             sTmp += "Non è stato possibile anonimizzare tutte le Rooming List collegate all'anagrafica!"
         End If
-        If m_lstNotAnonimPstSto.Count > 0 Then
+        If m_lstNotAnonimPsSto.Count > 0 Then
             If sTmp.Length > 0 Then sTmp += "|"
             sTmp += "Non è stato possibile anonimizzare tutte le Anagrafiche!"
         End If
-        If m_lstNotAnonimPstSto32.Count > 0 Then
+        If m_lstNotAnonimPsSto32.Count > 0 Then
             If sTmp.Length > 0 Then sTmp += "|"
             sTmp += "Non è stato possibile anonimizzare tutte le Anagrafiche nel PsSto32!"
         End If
-        If m_lstNotAnonimPstStoOnlyDoc.Count > 0 Then
+        If m_lstNotAnonimPsStoOnlyDoc.Count > 0 Then
             If sTmp.Length > 0 Then sTmp += "|"
             sTmp += "Non è stato possibile anonimizzare tutte le Anagrafiche!"
         End If
-        If m_lstNotAnonimPstSto32OnlyDoc.Count > 0 Then
+        If m_lstNotAnonimPsSto32OnlyDoc.Count > 0 Then
             If sTmp.Length > 0 Then sTmp += "|"
             sTmp += "Non è stato possibile anonimizzare tutte le Anagrafiche nel PsSto32!"
         End If
@@ -1911,10 +1911,10 @@ Public Class clsFenleTo
         m_lstNotAnonimPs = New List(Of Integer)
         m_lstNotAnonimPsOnlyDoc = New List(Of Integer)
         m_lstNotAnonimRoaming = New List(Of Integer)
-        m_lstNotAnonimPstSto = New List(Of Integer)
-        m_lstNotAnonimPstSto32 = New List(Of Integer)
-        m_lstNotAnonimPstStoOnlyDoc = New List(Of Integer)
-        m_lstNotAnonimPstSto32OnlyDoc = New List(Of Integer)
+        m_lstNotAnonimPsSto = New List(Of Integer)
+        m_lstNotAnonimPsSto32 = New List(Of Integer)
+        m_lstNotAnonimPsStoOnlyDoc = New List(Of Integer)
+        m_lstNotAnonimPsSto32OnlyDoc = New List(Of Integer)
         m_lstNotAnonimSchede = New List(Of Integer)
         m_lstNotAnonimDelSchede = New List(Of Integer)
         m_lstNotAnonimDelSchedeSave = New List(Of Integer)

@@ -42,10 +42,10 @@ Public Class clsFreeFolder
     ''' </summary>
     Public Sub SetFilters(ByVal sFilterList As String)
         If sFilterList.Length > 0 Then
-            Dim iP() As String = Split(sFilterList, "|")
+            Dim sFilters() As String = Split(sFilterList, "|")
             m_lstFileFilter = New List(Of String)
-            For m As Integer = 0 To iP.Count - 1
-                bAddFilter(iP(m))
+            For i As Integer = 0 To sFilters.Count - 1
+                bAddFilter(sFilters(i))
             Next
 
         End If

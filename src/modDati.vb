@@ -23,7 +23,7 @@ Module modDati
     ''' A single lock shared by all databases, so only one statement runs at a time across every
     ''' connection.
     ''' </summary>
-    Private m_ojLockDb As New Object
+    Private m_objLockDb As New Object
 #End Region
 
 #Region "Public Properties"
@@ -57,12 +57,12 @@ Module modDati
 
     ''' <summary>
     ''' Runs a non-query on the registered connection for dbType. Returns the affected row count, or
-    ''' -1 if the command throws. Every call holds m_ojLockDb, so statements on all connections run
+    ''' -1 if the command throws. Every call holds m_objLockDb, so statements on all connections run
     ''' one at a time.
     ''' </summary>
     Public Function iCheckExecuteQuery(ByVal sSql As String, ByVal dbType As clsFenleTo.H2000DB) As Integer
         Dim iRetValue As Integer
-        SyncLock m_ojLockDb
+        SyncLock m_objLockDb
             Try
                 If bDbConOpenClose(True, dbType) Then
                     Dim cmdCommand As New OleDb.OleDbCommand
@@ -85,7 +85,7 @@ Module modDati
     End Function
 
     Public Function GetLastAnonimDate(ByVal dbType As clsFenleTo.H2000DB) As Date?
-        SyncLock m_ojLockDb
+        SyncLock m_objLockDb
             Try
                 If bDbConOpenClose(True, dbType) Then
                     Dim cmdCommand As New OleDb.OleDbCommand
@@ -139,7 +139,7 @@ Module modDati
     End Function
 
     Public Function GetLastFreeXmlDate(ByVal dbtype As clsFenleTo.H2000DB) As Date?
-        SyncLock m_ojLockDb
+        SyncLock m_objLockDb
             Try
                 If bDbConOpenClose(True, dbtype) Then
                     Dim cmdCommand As New OleDb.OleDbCommand
@@ -187,7 +187,7 @@ Module modDati
 
     Public Function GetGdprRules(ByVal dbtype As clsFenleTo.H2000DB) As List(Of clsGdprRules)
         Dim lstRules As New List(Of clsGdprRules)
-        SyncLock m_ojLockDb
+        SyncLock m_objLockDb
             Try
                 If bDbConOpenClose(True, dbtype) Then
                     Dim cmdCommand As New OleDb.OleDbCommand
@@ -227,7 +227,7 @@ Module modDati
     ''' </summary>
     Public Function GetQueryTable(ByVal sSql As String, ByVal dbtype As clsFenleTo.H2000DB) As DataTable
         Dim dtTableResult As New DataTable
-        SyncLock m_ojLockDb
+        SyncLock m_objLockDb
             Try
                 If bDbConOpenClose(True, dbtype) Then
                     Dim cmdCommand As New OleDb.OleDbCommand
@@ -251,7 +251,7 @@ Module modDati
 
     Public Function GetQueryList(ByVal sSql As String, ByVal dbtype As clsFenleTo.H2000DB) As List(Of Integer)
         Dim lstValues = New List(Of Integer)
-        SyncLock m_ojLockDb
+        SyncLock m_objLockDb
             Try
                 If bDbConOpenClose(True, dbtype) Then
                     Dim cmdCommand As New OleDb.OleDbCommand
@@ -283,7 +283,7 @@ Module modDati
 
     Private Function GetQueryDictionary(ByVal sSql As String, ByVal dbtype As clsFenleTo.H2000DB) As Dictionary(Of String, String)
         Dim dicResults = New Dictionary(Of String, String)
-        SyncLock m_ojLockDb
+        SyncLock m_objLockDb
             Try
                 If bDbConOpenClose(True, dbtype) Then
                     Dim cmdCommand As New OleDb.OleDbCommand
@@ -317,7 +317,7 @@ Module modDati
 #End Region
 
 #Region "Anonim Tables"
-    Public Function bAnonimDb(ByVal dbType As clsFenleTo.H2000DB, ByVal tbTtype As clsFenleTo.TABLETYPEH2000, ByVal lstAnonim As List(Of Integer), ByVal bRtLottery As Boolean) As Boolean
+    Public Function bAnonimDb(ByVal dbType As clsFenleTo.H2000DB, ByVal tbType As clsFenleTo.TABLETYPEH2000, ByVal lstAnonim As List(Of Integer), ByVal bRtLottery As Boolean) As Boolean
 
         Dim bResult As Boolean = True
         ' The flag must be set before the loop, otherwise each iCheckExecuteQuery would close the
@@ -329,7 +329,7 @@ Module modDati
             ' bResult to False, but the loop goes on and earlier updates stay in place. If the
             ' connection cannot be opened, no statement runs.
             For iArrayPos As Integer = 0 To lstAnonim.Count - 1
-                If iCheckExecuteQuery(sSqlBuilder(tbTtype, lstAnonim(iArrayPos), bRtLottery), dbType) < 0 Then
+                If iCheckExecuteQuery(sSqlBuilder(tbType, lstAnonim(iArrayPos), bRtLottery), dbType) < 0 Then
                     bResult = False
                 End If
             Next
@@ -339,14 +339,14 @@ Module modDati
 
     End Function
 
-    Public Function bAnonimDb(ByVal dbType As clsFenleTo.H2000DB, ByVal tbTtype As clsFenleTo.TABLETYPETERME, ByVal lstAnonim As List(Of Integer)) As Boolean
+    Public Function bAnonimDb(ByVal dbType As clsFenleTo.H2000DB, ByVal tbType As clsFenleTo.TABLETYPETERME, ByVal lstAnonim As List(Of Integer)) As Boolean
         Dim bResult As Boolean = True
         LeaveDbConnectionOpen()
         If bDbConOpenClose(True, dbType) Then
             ' No date is passed here, so for APPANAGSTO all versions of each APPID are updated at
             ' once.
             For iArrayPos As Integer = 0 To lstAnonim.Count - 1
-                If iCheckExecuteQuery(sSqlBuilder(tbTtype, lstAnonim(iArrayPos)), dbType) < 0 Then
+                If iCheckExecuteQuery(sSqlBuilder(tbType, lstAnonim(iArrayPos)), dbType) < 0 Then
                     bResult = False
                 End If
             Next
@@ -355,14 +355,14 @@ Module modDati
         Return bResult
     End Function
 
-    Public Function bAnonimDb(ByVal dbType As clsFenleTo.H2000DB, ByVal tbTtype As clsFenleTo.TABLETYPETERME, ByVal lstAnonim As List(Of clsTermeAppSto)) As Boolean
+    Public Function bAnonimDb(ByVal dbType As clsFenleTo.H2000DB, ByVal tbType As clsFenleTo.TABLETYPETERME, ByVal lstAnonim As List(Of clsTermeAppSto)) As Boolean
         Dim bResult As Boolean = True
         LeaveDbConnectionOpen()
         If bDbConOpenClose(True, dbType) Then
             For iArrayPos As Integer = 0 To lstAnonim.Count - 1
                 ' APPMOD goes in as dtData, so each historical APPANAGSTO version is anonymized
                 ' separately.
-                If iCheckExecuteQuery(sSqlBuilder(tbTtype, lstAnonim(iArrayPos).APPID, lstAnonim(iArrayPos).APPMOD), dbType) < 0 Then
+                If iCheckExecuteQuery(sSqlBuilder(tbType, lstAnonim(iArrayPos).APPID, lstAnonim(iArrayPos).APPMOD), dbType) < 0 Then
                     bResult = False
                 End If
             Next
@@ -376,10 +376,10 @@ Module modDati
     ''' PREN_NOME = NULL,ANONIM = True,PREN_PSSTO_CODICE = NULL,PREN_EMAIL = NULL,PREN_COGNOME =
     ''' NULL WHERE  ID = 42".
     ''' </summary>
-    Private Function sSqlBuilder(ByVal tbTtype As clsFenleTo.TABLETYPEH2000, ByVal iIdentifierValue As Integer, ByVal bRtLottery As Boolean) As String
+    Private Function sSqlBuilder(ByVal tbType As clsFenleTo.TABLETYPEH2000, ByVal iIdentifierValue As Integer, ByVal bRtLottery As Boolean) As String
         Dim sbrSql As New Text.StringBuilder
 
-        Select Case tbTtype
+        Select Case tbType
             Case clsFenleTo.TABLETYPEH2000.PS_STO, clsFenleTo.TABLETYPEH2000.PS_STOONLYDOC
                 sbrSql.Append("UPDATE PS_STO SET ")
             Case clsFenleTo.TABLETYPEH2000.SCHEDE
@@ -401,11 +401,11 @@ Module modDati
         End Select
 
         'WHERE CONDITION
-        UpdateSqlBuilder(sbrSql, tbTtype, bRtLottery)
+        UpdateSqlBuilder(sbrSql, tbType, bRtLottery)
         sbrSql.Append(" WHERE ")
         ' The key column depends on the table: ID for PREN and ROAMING, CODICE for the PS tables,
         ' PROGEXT for the schede tables and MATURATI.
-        Select Case tbTtype
+        Select Case tbType
             Case clsFenleTo.TABLETYPEH2000.PREN, clsFenleTo.TABLETYPEH2000.ROAMING
                 sbrSql.Append(" ID = ")
             Case clsFenleTo.TABLETYPEH2000.PS, clsFenleTo.TABLETYPEH2000.PSONLYDOC, clsFenleTo.TABLETYPEH2000.PS_STO, clsFenleTo.TABLETYPEH2000.PS_STOONLYDOC
@@ -419,9 +419,9 @@ Module modDati
         sSqlBuilder = sbrSql.ToString
     End Function
 
-    Private Function sSqlBuilder(ByVal tbTtype As clsFenleTo.TABLETYPETERME, ByVal iIdentifierValue As Integer, Optional ByVal dtData As Date? = Nothing, Optional ByVal bRtLottery As Boolean = False) As String
+    Private Function sSqlBuilder(ByVal tbType As clsFenleTo.TABLETYPETERME, ByVal iIdentifierValue As Integer, Optional ByVal dtData As Date? = Nothing, Optional ByVal bRtLottery As Boolean = False) As String
         Dim sbrSql As New Text.StringBuilder
-        Select Case tbTtype
+        Select Case tbType
             Case clsFenleTo.TABLETYPETERME.APPANAG
                 sbrSql.Append("UPDATE APPANAG SET ")
             Case clsFenleTo.TABLETYPETERME.APPANAGSTO
@@ -433,9 +433,9 @@ Module modDati
         End Select
 
         'WHERE CONDITION
-        UpdateSqlBuilder(sbrSql, tbTtype, bRtLottery)
+        UpdateSqlBuilder(sbrSql, tbType, bRtLottery)
         sbrSql.Append(" WHERE ")
-        Select Case tbTtype
+        Select Case tbType
             Case clsFenleTo.TABLETYPETERME.APPANAG
                 sbrSql.Append(" APPID = ")
                 sbrSql.Append(iIdentifierValue)
@@ -648,7 +648,7 @@ Module modDati
     ''' after each statement.
     ''' </summary>
     Private Function bForceDbClose(ByVal dbtype As clsFenleTo.H2000DB) As Boolean
-        SyncLock m_ojLockDb
+        SyncLock m_objLockDb
             Try
                 m_bLeaveDbOpen = False
                 If m_DbDic(dbtype).State <> ConnectionState.Closed Then
@@ -1000,11 +1000,11 @@ Module modDati
     Public Function iIntField(ByVal Campo As Object) As Integer
         ' The value goes through a string before CInt. For example "3.7" becomes 4, and
         ' non-numeric text throws InvalidCastException. NULL gives 0.
-        Dim iFieldReturn As String = CStr(0)
+        Dim sFieldReturn As String = CStr(0)
         If Not IsDBNull(Campo) And Not IsNothing(Campo) Then
-            iFieldReturn = CStr(Campo)
+            sFieldReturn = CStr(Campo)
         End If
-        Return CInt(iFieldReturn)
+        Return CInt(sFieldReturn)
     End Function
     Public Function dtDateField(ByVal Campo As Object) As Date
         Dim dtFieldReturn As Date

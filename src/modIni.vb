@@ -7,7 +7,7 @@ Module modIni
     ''' as that stream stays open, which is until bUnlockFunction closes it.
     ''' </summary>
     Private m_dicLock As New Dictionary(Of String, FileStream)
-    Private m_lstRimer As New Dictionary(Of String, String)
+    Private m_dicTimer As New Dictionary(Of String, String)
 
     ''' <summary>
     ''' Blocca un istanza sull'archivio di configurazione con la possì sibilita di fare un lock temporizzato sino ad un numero massimo di tentativi, questa funzione deve essere chiamata solo nei programmi principali di menu
@@ -35,7 +35,7 @@ Module modIni
                 Return False
             Else
                 m_dicLock.Remove(sName)
-                m_lstRimer.Remove(sName)
+                m_dicTimer.Remove(sName)
             End If
         End If
 

@@ -8,14 +8,14 @@ Module modLog
     ''' the exception is swallowed, and the line is not written.
     ''' </summary>
     Private m_sLogFolderPath As String
-    Private m_sIdentiFier As String
+    Private m_sIdentifier As String
 
     Public Sub SetProcessIdentifier(ByVal sProcessId As String)
-        m_sIdentiFier = sProcessId
+        m_sIdentifier = sProcessId
     End Sub
 
     Public Function sGetProcessId()
-        Return m_sIdentiFier
+        Return m_sIdentifier
     End Function
 
     Public Sub SetLogFolderPath(ByVal sLogFolderPath As String)
@@ -46,7 +46,7 @@ Module modLog
             If Not IsNothing(sw) Then
                 Try
                     ' Line format is "[dd/MM/yyyyTHH:mm:ss][process id] : message".
-                    sw.WriteLine("[" + Format(Now, "dd/MM/yyyyTHH:mm:ss") + "]" + "[" & m_sIdentiFier & "]" + " : " + sStrToWrite)
+                    sw.WriteLine("[" + Format(Now, "dd/MM/yyyyTHH:mm:ss") + "]" + "[" & m_sIdentifier & "]" + " : " + sStrToWrite)
                 Finally
                     sw.Close()
                 End Try
