@@ -38,8 +38,7 @@ Public Class clsFenleTo
     End Enum
 
     ''' <summary>
-    ''' The consent checks compare FKCODRULES with the literals 1, 2 and 3, which are these values.
-    ''' Renumbering here does not change the checks.
+    ''' The codes that PRIVACYSIGN_PRIVACYRULES stores in FKCODRULES, so the values must stay.
     ''' </summary>
     Enum RULES
         RULEARCHIVIAZIONE = 1
@@ -1309,7 +1308,7 @@ Public Class clsFenleTo
                         If Not DateValue(Now) > CDate(dtTmp.Rows(0).Item("DATASIGN")).AddDays(iIntField(dtTmp.Rows(0).Item("SIGNGG"))) Then
                             For j = 0 To dtTmp.Rows.Count - 1
                                 Select Case iIntField(dtTmp.Rows(j).Item("FKCODRULES"))
-                                    Case 1
+                                    Case RULES.RULEARCHIVIAZIONE
                                         If dtTmp.Rows(j).Item("SIGN") = -1 Then Return False
                                 End Select
                             Next
@@ -1327,7 +1326,7 @@ Public Class clsFenleTo
                         If Not DateValue(Now) > CDate(dtTmp.Rows(0).Item("DATASIGN")).AddDays(iIntField(dtTmp.Rows(0).Item("SIGNGG"))) Then
                             For j = 0 To dtTmp.Rows.Count - 1
                                 Select Case iIntField(dtTmp.Rows(j).Item("FKCODRULES"))
-                                    Case 1
+                                    Case RULES.RULEARCHIVIAZIONE
                                         If dtTmp.Rows(j).Item("SIGN") = -1 Then Return False
                                 End Select
                             Next
@@ -1391,7 +1390,7 @@ Public Class clsFenleTo
                     If Not DateValue(Now) > CDate(dtTmp.Rows(0).Item("DATASIGN")).AddDays(iIntField(dtTmp.Rows(0).Item("SIGNGG"))) Then
                         For i = 0 To dtTmp.Rows.Count - 1
                             Select Case iIntField(dtTmp.Rows(i).Item("FKCODRULES"))
-                                Case 1
+                                Case RULES.RULEARCHIVIAZIONE
                                     ' While the window lasts, rule 1 (RULEARCHIVIAZIONE) signed
                                     ' with -1 keeps the scheda. -1 is how Jet stores True and what
                                     ' VB converts True to.
@@ -1446,16 +1445,16 @@ Public Class clsFenleTo
                     If Not bOnlyDoc Then
                         For i = 0 To dtTmp.Rows.Count - 1
                             Select Case iIntField(dtTmp.Rows(i).Item("FKCODRULES"))
-                                Case 1
+                                Case RULES.RULEARCHIVIAZIONE
                                     If dtTmp.Rows(i).Item("SIGN") = -1 Then Return False
-                                Case 2
+                                Case RULES.RULEMARKETING
                                     If dtTmp.Rows(i).Item("SIGN") = -1 Then Return False
                             End Select
                         Next
                     Else
                         For i = 0 To dtTmp.Rows.Count - 1
                             Select Case iIntField(dtTmp.Rows(i).Item("FKCODRULES"))
-                                Case 3
+                                Case RULES.RULEKEEPDOC
                                     If dtTmp.Rows(i).Item("SIGN") = -1 Then Return False
                             End Select
                         Next
@@ -1500,7 +1499,7 @@ Public Class clsFenleTo
                     If Not DateValue(Now) > CDate(dtTmp.Rows(0).Item("DATASIGN")).AddDays(iIntField(dtTmp.Rows(0).Item("SIGNGG"))) Then
                         For i = 0 To dtTmp.Rows.Count - 1
                             Select Case iIntField(dtTmp.Rows(i).Item("FKCODRULES"))
-                                Case 1
+                                Case RULES.RULEARCHIVIAZIONE
                                     If dtTmp.Rows(i).Item("SIGN") = -1 Then Return False
                             End Select
                         Next
@@ -1565,14 +1564,14 @@ Public Class clsFenleTo
                         If Not bAnonimDoc Then
                             For i = 0 To dtTmp.Rows.Count - 1
                                 Select Case CInt(dtTmp.Rows(i).Item("FKCODRULES"))
-                                    Case 1
+                                    Case RULES.RULEARCHIVIAZIONE
                                         If dtTmp.Rows(i).Item("SIGN") = -1 Then Return False
                                 End Select
                             Next
                         Else
                             For i = 0 To dtTmp.Rows.Count - 1
                                 Select Case CInt(dtTmp.Rows(i).Item("FKCODRULES"))
-                                    Case 3
+                                    Case RULES.RULEKEEPDOC
                                         If dtTmp.Rows(i).Item("SIGN") = -1 Then Return False
                                 End Select
                             Next
@@ -1594,14 +1593,14 @@ Public Class clsFenleTo
                         If Not bAnonimDoc Then
                             For i = 0 To dtTmp.Rows.Count - 1
                                 Select Case CInt(dtTmp.Rows(i).Item("FKCODRULES"))
-                                    Case 1
+                                    Case RULES.RULEARCHIVIAZIONE
                                         If dtTmp.Rows(i).Item("SIGN") = -1 Then Return False
                                 End Select
                             Next
                         Else
                             For i = 0 To dtTmp.Rows.Count - 1
                                 Select Case CInt(dtTmp.Rows(i).Item("FKCODRULES"))
-                                    Case 3
+                                    Case RULES.RULEKEEPDOC
                                         If dtTmp.Rows(i).Item("SIGN") = -1 Then Return False
                                 End Select
                             Next
@@ -1643,7 +1642,7 @@ Public Class clsFenleTo
                     If Not DateValue(Now) > CDate(dtTmp.Rows(0).Item("DATASIGN")).AddDays(iIntField(dtTmp.Rows(0).Item("SIGNGG"))) Then
                         For i = 0 To dtTmp.Rows.Count - 1
                             Select Case iIntField(dtTmp.Rows(i).Item("FKCODRULES"))
-                                Case 1
+                                Case RULES.RULEARCHIVIAZIONE
                                     If dtTmp.Rows(i).Item("SIGN") = -1 Then Return False
                             End Select
                         Next
@@ -1704,7 +1703,7 @@ Public Class clsFenleTo
                         If Not DateValue(Now) > CDate(dtTmp.Rows(0).Item("DATASIGN")).AddDays(iIntField(dtTmp.Rows(0).Item("SIGNGG"))) Then
                             For i = 0 To dtTmp.Rows.Count - 1
                                 Select Case iIntField(dtTmp.Rows(i).Item("FKCODRULES"))
-                                    Case 1
+                                    Case RULES.RULEARCHIVIAZIONE
                                         If dtTmp.Rows(i).Item("SIGN") = -1 Then Return False
                                 End Select
                             Next
@@ -1756,9 +1755,9 @@ Public Class clsFenleTo
                         If Not DateValue(Now) > CDate(dtTmp.Rows(0).Item("DATASIGN")).AddDays(iIntField(dtTmp.Rows(0).Item("SIGNGG"))) Then
                             For i = 0 To dtTmp.Rows.Count - 1
                                 Select Case iIntField(dtTmp.Rows(i).Item("FKCODRULES"))
-                                    Case 1
+                                    Case RULES.RULEARCHIVIAZIONE
                                         If dtTmp.Rows(i).Item("SIGN") = -1 Then Return False
-                                    Case 2
+                                    Case RULES.RULEMARKETING
                                         If dtTmp.Rows(i).Item("SIGN") = -1 Then Return False
                                 End Select
                             Next
