@@ -832,8 +832,7 @@ Public Class clsFenleTo
                         lstNotAnonim.Add(iIntField(dtTable.Rows(i).Item("CODICE")))
                     End If
                 End If
-                ' This is the same row as Rows(i).
-                lstTmp.Add(dtTable.AsEnumerable.ElementAtOrDefault(i))
+                lstTmp.Add(dtTable.Rows(i))
             End If
         Next
 
@@ -1030,7 +1029,7 @@ Public Class clsFenleTo
                 Else
                     If bOblio Then
                         If Not lstNotAnonim.Contains(lstTmp(i)) Then
-                            lstNotAnonim.Add(iIntField(lstTmp(i)))
+                            lstNotAnonim.Add(lstTmp(i))
                         End If
                     End If
                 End If
@@ -1656,8 +1655,6 @@ Public Class clsFenleTo
 
     Private Function bCheckAnonimApp(dtRow As DataRow, dtSignedRules As DataTable, dtSignedRulesH2000 As DataTable, schType As TABLETYPETERME, bOblio As Boolean) As Boolean
         Dim dtTmp As DataTable
-        Dim iWeb As New List(Of Integer)
-        Dim iCodCli As New List(Of Integer)
         Dim iCheckGg As Integer
 
         If bOblio Then

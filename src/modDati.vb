@@ -991,11 +991,11 @@ Module modDati
 
     Public Function bBooleanField(ByVal Campo As Object) As Boolean
         ' A NULL gives False. -1 and any other non-zero number give True.
-        Dim bFieldReturn As String = CStr(False)
+        Dim bFieldReturn As Boolean = False
         If Not IsDBNull(Campo) And Not IsNothing(Campo) Then
-            bFieldReturn = CStr(CBool(Campo))
+            bFieldReturn = CBool(Campo)
         End If
-        Return CBool(bFieldReturn)
+        Return bFieldReturn
     End Function
     Public Function iIntField(ByVal Campo As Object) As Integer
         ' The value goes through a string before CInt. For example "3.7" becomes 4, and

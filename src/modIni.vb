@@ -81,7 +81,7 @@ Module modIni
         Try
             ' An unknown name throws KeyNotFoundException here and the function returns False. The
             ' .lck file is closed but not deleted.
-            oFile = CType(m_dicLock.Item(sName), FileStream)
+            oFile = m_dicLock.Item(sName)
             oFile.Close()
             m_dicLock.Remove(sName)
         Catch ex As Exception
