@@ -383,8 +383,6 @@ Public Class clsFenleTo
             WriteLog("ANONIMIZZAZIONE TERME INIZIATA", False)
             ShowMessage("Anonimizzazione Dati Iniziata", "Attenzione!", MessageType.Notice, False)
 
-            Dim bRtLottery As Boolean = bTermeSetting(GDPRANONIMI & ANONIMIH2000.ANONIMIRTLOTTERY)
-
             dtSignedRulesTerme = LoadConsents(H2000DB.TERME)
             ' H2000 consents are loaded when the hotel database is registered; otherwise Nothing
             ' is passed on.
